@@ -421,7 +421,7 @@ errHandler:
             If ((tmpFormTop + 200) > screenHeight Or (tmpFormLeft + 200) > screenWidth) Then
                 tmpFormLeft = 0
                 tmpFormTop = 0
-                Me.Location = New Point(tmpFormLeft, tmpFormTop)
+                Me.Location = New Drawing.Point(tmpFormLeft, tmpFormTop)
                 If tmpFormWidth <> 0 And tmpFormHeight <> 0 Then
                     Me.Size = New Size(tmpFormWidth, tmpFormHeight)
                 End If
@@ -431,12 +431,12 @@ errHandler:
                 ' Any value other than "Normal", including a missing key, restores the window
                 ' maximized.
                 If oIniFile.GetKeyValue("Main", "Maximized") = "Normal" Then
-                    Me.Location = New Point(tmpFormLeft, tmpFormTop)
+                    Me.Location = New Drawing.Point(tmpFormLeft, tmpFormTop)
                     If tmpFormWidth <> 0 And tmpFormHeight <> 0 Then
                         Me.Size = New Size(tmpFormWidth, tmpFormHeight)
                     End If
                 Else
-                    Me.Location = New Point(tmpFormLeft, tmpFormTop)
+                    Me.Location = New Drawing.Point(tmpFormLeft, tmpFormTop)
                     If tmpFormWidth <> 0 And tmpFormHeight <> 0 Then
                         Me.Size = New Size(tmpFormWidth, tmpFormHeight)
                     End If

@@ -49,9 +49,9 @@ Partial Public Class Form1
     Private ZoomAmount As Integer
     Private ZoomAmountDefault As Integer = 10
 
-    Private oMouseViewportLayout1 As cMouse
-    Private oMouseTextBox1 As cMouse
-    Private oMouseButton1 As cMouse
+    Private oMouseViewportLayout1 As New cMouse
+    Private oMouseTextBox1 As New cMouse
+    Private oMouseButton1 As New cMouse
 
     Private screenWidth As Integer
     Private screenHeight As Integer

@@ -29,7 +29,7 @@ Public Class XmlWriter
 
             ' materials
             Dim xMaterials = New XElement("Materials")
-            For Each m In v.Materials
+            For Each m As devDept.Graphics.Material In v.Materials
                 ' Each material's name is taken from its key in the collection.
                 xMaterials.Add(WriteElement(m.GetKey(), m))
             Next
@@ -39,7 +39,7 @@ Public Class XmlWriter
             Dim xEntities = New XElement("Entities")
             ' Materials are always written in full. bSelect limits only the entities: when True,
             ' unselected entities are skipped.
-            For Each ent In v.Entities
+            For Each ent As devDept.Eyeshot.Entities.Entity In v.Entities
                 If bSelect Then
                     If ent.Selected Then
                         xEntities.Add(WriteElement(ent))

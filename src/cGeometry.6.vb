@@ -195,7 +195,7 @@ PROC_ERR:
         If zLine.P2.Y = zLine.P1.Y Then Exit Sub
 
         ' Screen Y grows downward, so the top edge comes from the largest drawing Y, negated.
-        Canvas.Location = New Point(CInt(zLine.P1.X), CInt(-zLine.P2.Y))
+        Canvas.Location = New Drawing.Point(CInt(zLine.P1.X), CInt(-zLine.P2.Y))
         ' The larger of the two spans sets the first size component.
         If Abs(zLine.P2.X - zLine.P1.X) > Abs(zLine.P2.Y - zLine.P1.Y) Then
             Canvas.Size = New Size(CInt(Abs(zLine.P2.X - zLine.P1.X)), CInt(PixelsToTwipsX(Canvas.ClientRectangle.Width) * (PixelsToTwipsY(Canvas.Height) / PixelsToTwipsX(Canvas.Width))))

@@ -191,13 +191,13 @@ Partial Class cIni
    Public Function GetSectEntries() As String
       Dim rc As Short
       Dim sBuff As String
-      Dim Buff As New Compatibility.VB6.FixedLengthString(8192)
+      Dim Buff As String = Space(8192)
       Dim nNullOfs As Short
 
       If Not m_PrivInitFlag Then IniNotReg() : Exit Function
 
       ' get data of all entries in the current section
-      rc = GetPrivateProfileString(m_CurSectionName, 0, "", Buff.Value, 8192, m_CurIniFileName)
+      rc = GetPrivateProfileString(m_CurSectionName, 0, "", Buff, 8192, m_CurIniFileName)
 
       ' buffer, as filled by the API, consists of null-separated lines;
       ' a line w/o content signifies the end of the buffer.
@@ -207,6 +207,47 @@ Partial Class cIni
       ' rc counts the characters before the final terminator; keeping rc + 1 keeps the null that
       ' closes the last name.
       GetSectEntries = VB.Left(sBuff, nNullOfs + 1)
+
+   End Function
+
+   ''' <summary>
+   ''' Splits the null-separated entry names of the current section into sTable and returns the
+   ''' count: sTable(0, i) is the name and sTable(1, i) its value. With no entries sTable is left as
+   ''' passed in and 0 is returned.
+   ''' </summary>
+   Function GetSectEntriesEx(ByRef sTable(,) As String) As Short
+      Dim sAllNames As String
+      Dim sNames() As String
+      Dim nNull As Short
+      Dim ix As Short
+
+      If Not m_PrivInitFlag Then IniNotReg() : Exit Function
+
+      sAllNames = GetSectEntries()
+      ix = 0
+
+      Do While Len(sAllNames) > 0
+         If Asc(sAllNames) = 0 Then Exit Do
+         nNull = InStr(sAllNames, Chr(0))
+         If nNull = 0 Then nNull = Len(sAllNames) + 1
+         ReDim Preserve sNames(ix)
+         sNames(ix) = Left(sAllNames, nNull - 1)
+         sAllNames = Mid(sAllNames, nNull + 1)
+         ix = ix + 1S
+      Loop
+
+      If ix = 0 Then
+         GetSectEntriesEx = 0
+         Exit Function
+      End If
+
+      ReDim sTable(1, ix - 1)
+      For nNull = 0 To ix - 1S
+         sTable(0, nNull) = sNames(nNull)
+         sTable(1, nNull) = GetString(sNames(nNull), "")
+      Next
+
+      GetSectEntriesEx = ix
 
    End Function
 
@@ -390,7 +431,7 @@ Partial Class cIni
          Case VariantType.Date
             ' Short Date follows the current culture, so reading it back with CDate depends on the
             ' same culture.
-            sValue = Microsoft.VisualBasic.Compatibility.VB6.Support.Format(Value, "Short Date")
+            sValue = Format(Value, "Short Date")
          Case VariantType.Boolean
             ' Convert to Fortran style Logical
             If Value = True Then

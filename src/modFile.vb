@@ -793,17 +793,17 @@ Nai:
 
         cn = msec / 1000
 
-        ek = Timer
+        ek = DateAndTime.Timer
         en = ek + cn
 
-        Do While en > Timer
+        Do While en > DateAndTime.Timer
             ' Window messages keep being processed during the wait, so event handlers can run
             ' before this returns.
             System.Windows.Forms.Application.DoEvents()
             ' Timer counts seconds since midnight. When it wraps, both marks are moved back a day
             ' so the wait still ends on time. Example: start 86399.5 with 1000 ms gives an end of
             ' 86400.5; after midnight they become -0.5 and 0.5.
-            If ek > Timer Then
+            If ek > DateAndTime.Timer Then
                 en = en - 86400
                 ek = ek - 86400
             End If

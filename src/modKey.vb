@@ -304,8 +304,8 @@ Public Function GetPCInfoKey() As String
     Dim vbTmp
 
     sSerialNumber = ""
-    oWMI = GetObject("WinMgmts:")
     On Error Resume Next
+    oWMI = GetObject("WinMgmts:")
 
     vbResponse = oWMI.InstancesOf("Win32_BaseBoard")
     For Each vbTmp In vbResponse
@@ -461,7 +461,7 @@ Public Function BooleanToInteger(ByRef fOk As Boolean) As Short
     iStop = 32000
 
 
-    Randomize(Math.Round(Timer, 2))
+    Randomize(Math.Round(DateAndTime.Timer, 2))
     iAns = CShort(Int((CShort(iStop - iStart) + 1) * Rnd() + iStart))
     If fOk Then
         iAns = CShort(iAns Or 4)  '0b100 ; iAns = 0xXXXX && 0b100 ;  iAns = NIE ( 0xXXXX && 0b100 )

@@ -56,7 +56,7 @@ Module modKey1
                n = n + l * Val(sTmp) Mod 255
             End If
          Next l
-         sA = VB6.Format(n)
+         sA = Format(n)
       Loop
       DigitSumX = Val(sA)
    End Function
@@ -111,7 +111,7 @@ Module modKey1
                n = n + Val(sTmp)
             End If
          Next l
-         sA = VB6.Format(n)
+         sA = Format(n)
       Loop
       DigitSum = Val(sA)
    End Function
@@ -162,13 +162,13 @@ Module modKey1
       n2 = (D1 Mod 256) + (D2 Mod 128) + (D3 Mod 64) + (D4 Mod 32)
       n2 = n2 + (D1 Mod 3) * (D2 Mod 4) + (D3 Mod 5) * (D4 Mod 9)
       n2 = D3 + Math.Sqrt(n1) * 21 + 54 + Math.Pow(iSum Mod 600, 2) - iSum + iSeed
-      n1 = 2 * Val(fReverseStr(VB6.Format(n1))) / 3 + iSeed ' value between 0 - 32768 for password generation
-      n2 = 4 * Val(fReverseStr(VB6.Format(n2))) / 5 + iSeed
-      If Len(VB6.Format(n2)) > 4 Then
+      n1 = 2 * Val(fReverseStr(Format(n1))) / 3 + iSeed ' value between 0 - 32768 for password generation
+      n2 = 4 * Val(fReverseStr(Format(n2))) / 5 + iSeed
+      If Len(Format(n2)) > 4 Then
       Else
          n2 = -(n2 + D4)
       End If
-      If Len(VB6.Format(n1)) > 4 Then
+      If Len(Format(n1)) > 4 Then
       Else
          n1 = -(n1 + D3)
       End If

@@ -59,6 +59,20 @@ Module modUpgradeFunctions
 #End Region
 
 
+#Region "gdi32"
+    ''' <summary>
+    ''' The GDI calls DrawStretchBlt makes on device contexts and bitmaps.
+    ''' </summary>
+    Private Declare Function CreateCompatibleDC Lib "gdi32" Alias "CreateCompatibleDC" (ByVal hdc As IntPtr) As IntPtr
+    Private Declare Function CreateCompatibleBitmap Lib "gdi32" Alias "CreateCompatibleBitmap" (ByVal hdc As IntPtr, ByVal nWidth As Integer, ByVal nHeight As Integer) As IntPtr
+    Private Declare Function SelectObject Lib "gdi32" Alias "SelectObject" (ByVal hdc As IntPtr, ByVal hObject As IntPtr) As IntPtr
+    Private Declare Function BitBlt Lib "gdi32" Alias "BitBlt" (ByVal hDestDC As IntPtr, ByVal x As Integer, ByVal y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hSrcDC As IntPtr, ByVal xSrc As Integer, ByVal ySrc As Integer, ByVal dwRop As Integer) As Boolean
+    Private Declare Function StretchBlt Lib "gdi32" Alias "StretchBlt" (ByVal hdc As IntPtr, ByVal x As Integer, ByVal y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hSrcDC As IntPtr, ByVal xSrc As Integer, ByVal ySrc As Integer, ByVal nSrcWidth As Integer, ByVal nSrcHeight As Integer, ByVal dwRop As Integer) As Boolean
+    Private Declare Function DeleteObject Lib "gdi32" Alias "DeleteObject" (ByVal hObject As IntPtr) As Boolean
+    Private Declare Function DeleteDC Lib "gdi32" Alias "DeleteDC" (ByVal hdc As IntPtr) As Boolean
+#End Region
+
+
     ''' <summary>
     ''' The values match the VB6 StrConv constants.
     ''' </summary>
@@ -184,6 +198,16 @@ Module modUpgradeFunctions
         Dim rgbGreen As Byte
         Dim rgbRed As Byte
         Dim rgbReserved As Byte
+    End Structure
+
+    ''' <summary>
+    ''' A rectangle with 16-bit edges, as in the placeable metafile header.
+    ''' </summary>
+    Public Structure RECTS
+        Dim Left As Short
+        Dim Top As Short
+        Dim Right As Short
+        Dim Bottom As Short
     End Structure
 
     Public Structure METAFILEHEADER

@@ -390,7 +390,7 @@ LocalError:
             Cursor = Cursors.Default
         End Sub
 
-        Public Sub DoSplitFace(ByVal mouseLoc As Point)
+        Public Sub DoSplitFace(ByVal mouseLoc As System.Drawing.Point)
 
             Dim bOpen As Boolean
             Dim bClosed As Boolean
@@ -562,7 +562,7 @@ DoExit:
             g_PRECISION = g_PRECISION_CPY
         End Sub
 
-        Public Sub DoProjectFace(ByVal mouseLoc As Point)
+        Public Sub DoProjectFace(ByVal mouseLoc As System.Drawing.Point)
 
             On Error Resume Next
             Dim ii As Integer = 0

@@ -37,17 +37,17 @@ L0:         For Each l_Entity As Entity In Entities
                     Me.Cursor = Cursors.WaitCursor
 
 
-                    If TypeOf l_Entity Is Point Then
+                    If TypeOf l_Entity Is Entities.Point Then
 
                         nUndoCount += 1
                         ' PushUndo runs only before the first added entity, so the whole
                         ' projection is one undo step. Every branch repeats the same check.
                         If nUndoCount = 1 Then PushUndo()
-                        Dim pA, pB As Point
+                        Dim pA, pB As Entities.Point
 
                         ' Project gives the point's coordinates in mPlane, and PointAt maps them
                         ' back to a world point, so every projected vertex lies on mPlane.
-                        pA = New Point(mPlane.PointAt(mPlane.Project(CType(l_Entity, Point).StartPoint)))
+                        pA = New Entities.Point(mPlane.PointAt(mPlane.Project(CType(l_Entity, Entities.Point).StartPoint)))
                         Entities.Add(pA, m_CurrentLayer, m_CurrentColor)
 
                         l_Entity.Selected = False

@@ -11,8 +11,6 @@ Partial Friend Class DraftingViewportLayout
 
     'Object Manipulator
 
-    Public Property bIsChanged As Boolean
-
     Public Sub DoTangent()
         On Error GoTo Error_Renamed
 

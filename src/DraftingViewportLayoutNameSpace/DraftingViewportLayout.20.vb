@@ -243,9 +243,9 @@ err_Sub:
             If myentity.Selected = True And sLayer = m_CurrentLayer Then
                 ' The first matching TypeOf wins. Anything not listed as a curve falls into the
                 ' mesh branch, and types with no mesh conversion there add nothing.
-                If TypeOf (myentity) Is Point Then
-                    Dim myPoint As Point
-                    myPoint = CType(myentity, Point)
+                If TypeOf (myentity) Is Entities.Point Then
+                    Dim myPoint As Entities.Point
+                    myPoint = CType(myentity, Entities.Point)
                     MinMax(iCount, myPoint.StartPoint, MyBoxMin, MyBoxMax)
                 ElseIf TypeOf (myentity) Is Line Then
                     Dim myLine As Line

@@ -24,7 +24,7 @@ Partial Friend Class DraftingViewportLayout
         Dim Vertexx As New Point3D
         Dim i As Int32
         Dim MyLine As Line
-        Dim MyPoint As Point
+        Dim MyPoint As Entities.Point
         Dim vertices() As Point3D
         Dim VerticesCount As Int32
         Dim lwt As Short = 0
@@ -34,11 +34,11 @@ Partial Friend Class DraftingViewportLayout
             Dim ent As Entity = Me.Entities(EntityIndex)
             Dim LayerName As String = GetLayerName(ent)
             If ent.Selected = True And LayerName = m_CurrentLayer Then
-                If TypeOf ent Is Point Then
-                    MyPoint = CType(ent, Point)
+                If TypeOf ent Is Entities.Point Then
+                    MyPoint = CType(ent, Entities.Point)
                     P1 = New Point3D : P1 = GetWorkingPlanePoint(MyPoint.StartPoint)
                     oMath.Transform2xy(P1.X, P1.Y, mat2d)
-                    Me.AddAndRefresh(New Point(GetRealPlanePoint(P1)), m_CurrentLayer, m_CurrentColor)
+                    Me.AddAndRefresh(New Entities.Point(GetRealPlanePoint(P1)), m_CurrentLayer, m_CurrentColor)
                     Transformed = True
                 ElseIf TypeOf ent Is Line Then
                     MyLine = CType(ent, Line)

@@ -22,7 +22,7 @@ Partial Friend Class DraftingViewportLayout
         Dim k As Integer
         Dim oMCP As Entity
         Dim newLayer As String
-        Dim oP As Point
+        Dim oP As Entities.Point
         Dim oL As Line
         Dim oA As Arc
         Dim oC As Circle
@@ -54,8 +54,8 @@ Partial Friend Class DraftingViewportLayout
             ' Only entities that are both selected and on the current layer are scaled. Selected
             ' entities of any other type get no scaled copy here.
             If oMCP.Selected = True And newLayer = m_CurrentLayer Then
-                If TypeOf oMCP Is Point Then
-                    oP = CType(CType(oMCP, Point).Clone, Point)
+                If TypeOf oMCP Is Entities.Point Then
+                    oP = CType(CType(oMCP, Entities.Point).Clone, Entities.Point)
                     oP.TransformBy(oXForm)
                     ' Copies go onto the current layer with the current color, not the source
                     ' entity's color.
@@ -136,7 +136,7 @@ err_Renamed:
         Dim oP2 As New Point3D
         Dim oP3 As New Point3D
         Dim oP4 As New Point3D
-        Dim oP As Point
+        Dim oP As Entities.Point
         Dim oL As Line
         Dim oA As Arc
         Dim oC As Circle
@@ -159,9 +159,9 @@ err_Renamed:
             oMCP = (Me.Entities(k))
             newLayer = GetLayerName(oMCP)
             If oMCP.Selected = True And newLayer = m_CurrentLayer Then
-                If TypeOf oMCP Is Point Then
+                If TypeOf oMCP Is Entities.Point Then
                     nVertex = nVertex + 1
-                    oP = CType(oMCP, Point)
+                    oP = CType(oMCP, Entities.Point)
                     oP1 = New Point3D()
                     ' Only X and Y of the working-plane point are used; Z is ignored.
                     oP1 = GetWorkingPlanePoint(oP.StartPoint)

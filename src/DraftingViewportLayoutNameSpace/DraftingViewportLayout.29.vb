@@ -71,8 +71,8 @@ Partial Friend Class DraftingViewportLayout
             ' Only selected entities on the current layer are copied. Copies take the current
             ' layer and colour, not those of the original.
             If (Entity.Selected) And (layerName = m_CurrentLayer) Then
-                If TypeOf (Entity) Is Point Then
-                    Dim ThisEntity As Point = Entity
+                If TypeOf (Entity) Is Eyeshot.Entities.Point Then
+                    Dim ThisEntity As Eyeshot.Entities.Point = Entity
                     For IterCnt = 1 To ArrayCnt
                         mSP = New Geometry.Point3D
                         mSP = GetWorkingPlanePoint(ThisEntity.StartPoint)
@@ -86,7 +86,7 @@ Partial Friend Class DraftingViewportLayout
                         oMath.PolarPoint(mSP.X, mSP.Y, DistAngle, Angle, mXY.X, mXY.Y)
                         mSP.X = mXY.X
                         mSP.Y = mXY.Y
-                        AddAndRefresh(New Point(GetRealPlanePoint(mSP)), m_CurrentLayer, m_CurrentColor)
+                        AddAndRefresh(New Eyeshot.Entities.Point(GetRealPlanePoint(mSP)), m_CurrentLayer, m_CurrentColor)
                     Next
                     OrEntityArray = True
                 ElseIf TypeOf (Entity) Is Eyeshot.Entities.Line Then

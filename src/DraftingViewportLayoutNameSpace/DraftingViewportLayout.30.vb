@@ -199,7 +199,7 @@ hell:
             ShowErrorMessage(Err.Description, "Sub HighlightTrimed", "DraftingViewportLayout.vb")
             Resume Next
         End Sub
-        Private Sub DrawFilletChamferedOverlay(mouseLoc As Point)
+        Private Sub DrawFilletChamferedOverlay(mouseLoc As System.Drawing.Point)
             On Error GoTo hell
 
             ' No preview while text is being entered or while any entity is already selected.
@@ -395,7 +395,7 @@ hell:
 
         End Function
 
-        Private Sub GetHighlightTrimed(mouseLoc As Point)
+        Private Sub GetHighlightTrimed(mouseLoc As System.Drawing.Point)
             On Error GoTo hell
             Dim hidePreview As Boolean
 

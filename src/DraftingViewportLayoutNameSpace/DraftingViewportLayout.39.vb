@@ -17,18 +17,18 @@ Partial Friend Class DraftingViewportLayout
 
 #Region "GLOBAL DECLARATIONS"
     Public dimTextHeight As Double = 2.5
-    Dim OptionOpposite As Double = 1
-    Dim OptionOriginSymbolON As Boolean = True
-    Dim OptionNewSketchWithObjectManipulator As Boolean = False
+    Friend OptionOpposite As Double = 1
+    Friend OptionOriginSymbolON As Boolean = True
+    Friend OptionNewSketchWithObjectManipulator As Boolean = False
     Dim OptionContinuousSelectionON As Boolean = True
     Dim OptionSelectEdgeOrFaceON As Boolean = True
-    Dim OptionCoordinateInfoON As Boolean = True
+    Friend OptionCoordinateInfoON As Boolean = True
     Dim OptionExtrudeTaperON As Boolean = True
     Dim m_TextFont As Drawing.Font = New System.Drawing.Font("Tahoma", 8.25!)
-    Dim KeepOriginal As Boolean = False
+    Friend KeepOriginal As Boolean = False
     Dim TextHeight As Double = 0.2
     Dim TextAngle As Double = 0.0
-    Dim bQuadPlaneOn As Boolean = False
+    Friend bQuadPlaneOn As Boolean = False
     Dim Entity3DIndexUnderCursor As Integer = -1
     Dim BakEntity3DIndexUnderCursor As Integer = -1
     Dim HighlightSelectable As Integer = 0
@@ -36,12 +36,12 @@ Partial Friend Class DraftingViewportLayout
     Dim EdgeLinesColor As Color = Color.Red
     Dim ErrorColor As Color = Color.Red
     Dim ArcFilletRadius As Double = 10.0
-    Dim prevArcFilletRadius As Double = 0
+    Friend prevArcFilletRadius As Double = 0
     Dim ChamferDist As Double = 10.0
-    Dim prevChamferDist As Double = 0
+    Friend prevChamferDist As Double = 0
     Dim dArrayX As Integer = 2
     Dim dArrayY As Integer = 2 'note CommandArrayX and CommandArrayY are now booleans
-    Dim ArrayCnt As Integer = 0
+    Friend ArrayCnt As Integer = 0
     Dim ScaleFactor As Double = 1.0
     Dim dRotAngle As Double = 90.0 'used with polar array
     Dim ExtrudeSurfDist As Double = 10.0
@@ -62,7 +62,7 @@ Partial Friend Class DraftingViewportLayout
 
 #Region "InfoDisplay window"
     Dim oGeometry As New cGeometry
-    Dim points As New List(Of Point3D)()
+    Friend points As New List(Of Point3D)()
     Friend WorldXYPlane As Plane 'created from the Design class
     Dim activeOperationLabel As String = ""
     Dim rmb As String = ""
@@ -92,7 +92,7 @@ Partial Friend Class DraftingViewportLayout
 #End Region
 
 #Region "ActiveObjsVariables"
-    Dim EdgeLines As New List(Of Line)
+    Friend EdgeLines As New List(Of Line)
     Dim EdgeArc As New List(Of Line)
     Dim SolidEdgesLines As New List(Of Line)
     Dim NearsetFaceLines As New List(Of Line)
@@ -128,7 +128,7 @@ Partial Friend Class DraftingViewportLayout
 
 
 #Region "ManageLayers"
-    Dim ShowDrawing As Boolean = False
+    Friend ShowDrawing As Boolean = False
 #End Region
 
 #Region "Trimming/OffsetVariables"
@@ -137,7 +137,7 @@ Partial Friend Class DraftingViewportLayout
     Dim TrimVisualEffectColor As Color = Color.Purple
 #End Region
 
-    Dim activeObjectSnap As objectSnapType = objectSnapType.All 'the kind of object snap
+    Friend activeObjectSnap As objectSnapType = objectSnapType.All 'the kind of object snap
     Dim m_SnapDistance As Double = snapSymbolSize 'the size of the snap symbol
 
 #End Region

@@ -767,7 +767,7 @@ SkipThis:
 
                         ' The angle comes back as text with its decimal separator normalised;
                         ' empty text means no angle, and nothing is rotated.
-                        strAngle1 = ReplaceComma(GetAngleBetweenLines(SnapLines))
+                        strAngle1 = ReplaceComma(GetAngleBetweenLines(SnapLines, Nothing))
                         If Not strAngle1 = "" Then
                             'in degree +/- return
                             iAngle1 = ValReplaceComma(strAngle1)
@@ -791,7 +791,7 @@ SkipThis:
 
                             Call SnapLines2(1).TransformBy(MoveMan)
 
-                            Dim Angle2 As Double = Val(ReplaceComma(GetAngleBetweenLines(SnapLines2)))
+                            Dim Angle2 As Double = Val(ReplaceComma(GetAngleBetweenLines(SnapLines2, Nothing)))
 
                             If (oMath.FnZero(Angle2) = 0) Then
                                 MoveMan = New devDept.Geometry.Transformation()

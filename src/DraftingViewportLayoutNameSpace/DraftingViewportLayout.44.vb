@@ -9,8 +9,6 @@ Namespace DraftingViewportLayoutNameSpace
 Partial Friend Class DraftingViewportLayout
 	Inherits ViewportLayout
 
-    Public Property bIsChanged As Boolean
-
     Public Sub OpenLastFile()
         On Error GoTo ErrorHandler
 

@@ -20,11 +20,6 @@ Partial Friend Class DraftingViewportLayout
     Inherits Eyeshot.ViewportLayout
 
     ''' <summary>
-    ''' Set to True after each triangle deletion that replaces a mesh in the entity list.
-    ''' </summary>
-    Public Property bIsChanged As Boolean
-
-    ''' <summary>
     ''' Deletes every triangle hit by probes on a 5-pixel grid over the drag, which is clamped to 50
     ''' pixels each way. A drag of (+120, -30) probes x 0..50 and y -30..0, so 11 by 7 = 77 points.
     ''' </summary>

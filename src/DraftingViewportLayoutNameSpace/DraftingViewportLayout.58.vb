@@ -22,7 +22,6 @@ Partial Class DraftingViewportLayout
 
 #Region "WIN API"
 
-	Public Declare Auto Function GetCursorPos Lib "User32.dll" (ByRef lpPoint As point) As Integer
 
 #End Region
 

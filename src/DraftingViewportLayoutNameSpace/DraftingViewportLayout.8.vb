@@ -132,7 +132,7 @@ Namespace DraftingViewportLayoutNameSpace
             If (CommandSelectFace = True And If(CommandViewFace = False, True, False)) Or CommandSelectEdgeOrFace = True Then
                 If FaceV IsNot Nothing Then
                     If FaceV.Count <> 0 Then
-                        DrawFaceVOverlay(New Point(0, 0), FaceV, SelectionColor)
+                        DrawFaceVOverlay(New System.Drawing.Point(0, 0), FaceV, SelectionColor)
                     End If
                 End If
             End If

@@ -63,8 +63,8 @@ Partial Friend Class DraftingViewportLayout : Inherits ViewportLayout
             Dim tempColor As Color = e.Color
             Dim entLayer As String = Me.GetLayerName(e)
             If e.Selected And entLayer = m_CurrentLayer Then
-                If TypeOf e Is Point Then
-                    Dim P As Point = CType(e, Point)
+                If TypeOf e Is Entities.Point Then
+                    Dim P As Entities.Point = CType(e, Entities.Point)
                     For i1 = 1 To ArrayX
                         For j1 = 1 To ArrayY
                             ' Cell (1,1) is the original entity's own position, so it is skipped.
@@ -74,7 +74,7 @@ Partial Friend Class DraftingViewportLayout : Inherits ViewportLayout
                                 ' back to the real plane.
                                 tP1 = New Point3D : tP1 = GetWorkingPlanePoint(P.StartPoint)
                                 tP1.X = tP1.X + DirX * a * (i1 - 1) : tP1.Y = tP1.Y + DirY * b * (j1 - 1)
-                                AddAndRefresh(New Point(GetRealPlanePoint(tP1)), entLayer, tempColor)
+                                AddAndRefresh(New Entities.Point(GetRealPlanePoint(tP1)), entLayer, tempColor)
                             End If
                         Next
                     Next

@@ -406,7 +406,7 @@ PROC_ERR:
 
 		End Function
 
-		Public Sub DrawCross(ByVal onScreen As Point)
+		Public Sub DrawCross(ByVal onScreen As System.Drawing.Point)
 			On Error GoTo PROC_ERR
 			Dim aaaValue As Double = onScreen.X + 6
 			Dim bbbValue As Double = onScreen.Y + 6
@@ -435,7 +435,7 @@ PROC_ERR:
 			Resume Next
 		End Sub
 
-		Public Sub DrawCircle(ByVal onScreen As Point)
+		Public Sub DrawCircle(ByVal onScreen As System.Drawing.Point)
 			On Error GoTo PROC_ERR
 			' This radius matches the 6-pixel half-size of the cross marker.
 			Dim nRad As Double = 6

@@ -162,7 +162,6 @@ Partial Friend Class DraftingViewportLayout
     Public UCS_Z1 As Double
     Public UCS_Y2 As Double
     Public UCS_Z2 As Double
-    Public V_Sign As Double
     Dim axisp1 As Point3D, axisp2 As Point3D
     Dim AssembleEntity As Entity
     Dim DatumPlane As Plane

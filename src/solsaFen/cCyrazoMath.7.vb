@@ -7,9 +7,10 @@ Namespace solsaFen
     Partial Public Class cCyrazoMath
 
         ''' <summary>
-        ''' Values start at 1, so an unset variable of this type (0) matches none of the members.
+        ''' None_p is 0, the value of an unset variable of this type; the results start at 1.
         ''' </summary>
         Public Enum CyrazoPolygonsComp
+            None_p = 0
             In_p = 1
             Out_p = 2
             Cross_p = 3
