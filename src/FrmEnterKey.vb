@@ -271,6 +271,8 @@ Public Class FrmEnterKey
 
 
     Private Sub GetKeyStatus()
+        ' cIni's kernel32 calls can fail (they don't load under Mono); the box then stays online.
+        On Error Resume Next
         Dim str As String
 
 
