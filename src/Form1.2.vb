@@ -394,8 +394,8 @@ errHandler:
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         On Error GoTo errHandler
 
-        ' The form stays hidden while it is set up and is shown again at the end of Load.
-        Me.Visible = False
+        ' The form is not hidden while it is set up: under Mono, showing it again inside Load never
+        ' returns, and the Me.Visible = True at the end is then a no-op.
         ButtonStop.Visible = False
         WebBrowser1.Visible = False
 

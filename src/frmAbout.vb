@@ -4,6 +4,7 @@
 Public Class frmAbout
 
     Private Sub frmAbout_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Me.Text = g_oTranslator.GetText("ABOUT")
         Label1.Text = My.Application.Info.Title
         Label2.Text = My.Application.Info.Version.ToString
     End Sub
