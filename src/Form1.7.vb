@@ -770,9 +770,9 @@ ErrorHandler:
                     ' the end of the routine.
                     b1 = True
                     viewportLayout1.ExportFile = odlg.FileName
-                    ' The same index 3 is used as ImportFilterIndex when a DXF is loaded for
-                    ' simulation.
-                    viewportLayout1.ExportFilterIndex = 3
+                    ' DoExport's index 2 is ASCII DXF, the format the dialog offers (its 3 is
+                    ' binary DWG).
+                    viewportLayout1.ExportFilterIndex = 2
             End Select
             viewportLayout1.AddQuadPlane()
             viewportLayout1.DrawUCSAxes()
