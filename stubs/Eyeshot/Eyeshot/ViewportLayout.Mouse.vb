@@ -24,7 +24,7 @@ Namespace devDept.Eyeshot
 
         Private ReadOnly Property IsPolygonMode As Boolean
             Get
-                Return m_ActionMode = actionType.SelectByPolygon OrElse m_ActionMode = actionType.SelectVisibleByPolygon
+                Return m_ActionMode = actionType.SelectByPolygon OrElse m_ActionMode = actionType.SelectVisibleByPolygon OrElse m_ActionMode = actionType.SelectByPolygonEnclosed
             End Get
         End Property
 
@@ -51,6 +51,8 @@ Namespace devDept.Eyeshot
         End Sub
 
         Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+            ' A press in the view gives it the keyboard (shortcut keys), as the program puts the focus elsewhere for typed values.
+            If Not Focused Then Focus()
             m_DownPoint = e.Location
             m_CurrentPoint = e.Location
             m_LastPoint = e.Location
@@ -62,13 +64,13 @@ Namespace devDept.Eyeshot
                     m_Panning = True
                 ElseIf e.Button = MouseButtons.Left Then
                     Select Case m_ActionMode
-                        Case actionType.SelectByBox, actionType.SelectVisibleByBox
+                        Case actionType.SelectByBox, actionType.SelectVisibleByBox, actionType.SelectByBoxEnclosed
                             m_Boxing = True
                         Case actionType.ZoomWindow
                             m_ZoomWindowing = True
                         Case actionType.Zoom
                             m_Zooming = True
-                        Case actionType.SelectByPolygon, actionType.SelectVisibleByPolygon
+                        Case actionType.SelectByPolygon, actionType.SelectVisibleByPolygon, actionType.SelectByPolygonEnclosed
                             m_Polygon.Add(New PointF(e.X, e.Y))
                             Invalidate()
                     End Select
@@ -119,8 +121,8 @@ Namespace devDept.Eyeshot
                 m_Boxing = False
                 If moved Then
                     Dim r As RectangleF = RectangleF.FromLTRB(Math.Min(m_DownPoint.X, e.X), Math.Min(m_DownPoint.Y, e.Y), Math.Max(m_DownPoint.X, e.X), Math.Max(m_DownPoint.Y, e.Y))
-                    ' Dragged to the right: entities inside; dragged to the left: entities touched.
-                    changed = SelectByRectangle(r, e.X >= m_DownPoint.X)
+                    ' Dragged to the right (or by box enclosed): entities inside; dragged to the left: entities touched.
+                    changed = SelectByRectangle(r, e.X >= m_DownPoint.X OrElse m_ActionMode = actionType.SelectByBoxEnclosed)
                 Else
                     changed = PickAt(e.Location)
                 End If
@@ -154,7 +156,7 @@ Namespace devDept.Eyeshot
             Dim changed As Boolean = False
             If m_Polygon.Count >= 3 Then
                 ' Entities inside when the polygon was started at its leftmost point, otherwise touched.
-                Dim enclosed As Boolean = m_Polygon(0).X <= m_Polygon.Min(Function(p) p.X) + ClickTolerance
+                Dim enclosed As Boolean = m_Polygon(0).X <= m_Polygon.Min(Function(p) p.X) + ClickTolerance OrElse m_ActionMode = actionType.SelectByPolygonEnclosed
                 changed = SelectByPolygon(New List(Of PointF)(m_Polygon), enclosed)
             End If
             m_Polygon.Clear()

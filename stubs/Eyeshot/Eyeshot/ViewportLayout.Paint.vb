@@ -66,11 +66,15 @@ Namespace devDept.Eyeshot
             End Using
         End Sub
 
-        ''' <summary>The stand-in paints straight on the control (double-buffered by WinForms).</summary>
+        ''' <summary>The stand-in paints straight on the control (double-buffered by WinForms): the scene and
+        ''' DrawOverlay are painted again...</summary>
         Protected Sub PaintBackBuffer()
+            Invalidate()
         End Sub
 
+        ''' <summary>...and shown now.</summary>
         Protected Sub SwapBuffers()
+            Update()
         End Sub
 
         ''' <summary>A picture of the scene (background and wireframe) of the given size, showing what the control shows.</summary>

@@ -5,8 +5,8 @@ Namespace devDept.Geometry
     ''' <summary>A point in the plane (also the base of Point3D, so 3D points pass where 2D ones are asked for).</summary>
     Public Class Point2D
 
-        Public Property X As Double
-        Public Property Y As Double
+        Public X As Double
+        Public Y As Double
 
         Public Sub New()
         End Sub
@@ -53,7 +53,7 @@ Namespace devDept.Geometry
     Public Class Point3D
         Inherits Point2D
 
-        Public Property Z As Double
+        Public Z As Double
 
         Public Sub New()
         End Sub
