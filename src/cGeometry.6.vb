@@ -216,7 +216,7 @@ PROC_ERR:
 
         Dim MyExt As New CadLine
 
-        MyExt = GetExtents(MyGeo, GNum)
+        MyExt = ZZ_OLD_GetExtents(MyGeo, GNum)
         ' The midpoint of the extents, e.g. X from 0 to 100 gives 50.
         MidPt.X = MyExt.P1.X + (MyExt.P2.X - MyExt.P1.X) / 2
         MidPt.Y = MyExt.P1.Y + (MyExt.P2.Y - MyExt.P1.Y) / 2
