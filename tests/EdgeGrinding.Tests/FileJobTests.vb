@@ -216,21 +216,6 @@ Public Class FileJobTests
         Return sFile
     End Function
 
-    ''' <summary>file_open's Case Else once the dialog returned sFile (drawing unchanged).</summary>
-    Private Shared Function OpenDxf(ByVal frm As Form1, ByVal sFile As String) As Boolean
-        With frm.viewportLayout1
-            .EndTextBoxes()
-            .ClearAll()
-            .DisableSelection()
-            .ImportFile = sFile
-            .ImportFilterIndex = 3
-            .drawingImportPoint = True
-            OpenDxf = .DoImport(True, New Point3D(0, 0, 0), 1)
-            .ClearAll()
-        End With
-        g_CurrentFileName = ""
-    End Function
-
     Private Shared Sub Drop(ByVal frm As Form1, ByVal sFile As String)
         Dim data As New DataObject(DataFormats.FileDrop, New String() {sFile})
         Dim args As New DragEventArgs(data, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)
@@ -276,11 +261,6 @@ Public Class FileJobTests
         Application.DoEvents()
         Return frm
     End Function
-
-    Private Shared Sub CloseUnchanged(ByVal frm As Form1)
-        frm.viewportLayout1.bIsChanged = False
-        frm.Close()
-    End Sub
 
     ''' <summary>The drawing's own entities (not the quad plane or UCS axes), without the helper layers.</summary>
     Private Shared Function DrawingEntities(ByVal frm As Form1) As List(Of Entity)

@@ -20,10 +20,7 @@ Public Class GCodeTests
     Private Shared Sub ImportDxf(ByVal frm As Form1, ByVal sDxf As String)
         Dim sFile As String = Path.Combine(sAppDataDir, "part.dxf")
         File.WriteAllText(sFile, sDxf.Replace("|", vbCrLf) & vbCrLf)
-        frm.viewportLayout1.ImportFile = sFile
-        frm.viewportLayout1.ImportFilterIndex = 3
-        frm.viewportLayout1.DoImport(True, New devDept.Geometry.Point3D(0, 0, 0), 1)
-        frm.viewportLayout1.ClearAll()
+        OpenDxf(frm, sFile)
     End Sub
 
     ''' <summary>

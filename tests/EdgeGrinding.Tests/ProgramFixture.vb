@@ -53,4 +53,25 @@ Module ProgramFixture
         Return frm
     End Function
 
+    ''' <summary>file_open's Case Else once the dialog returned sFile (drawing unchanged).</summary>
+    Function OpenDxf(ByVal frm As Form1, ByVal sFile As String) As Boolean
+        With frm.viewportLayout1
+            .EndTextBoxes()
+            .ClearAll()
+            .DisableSelection()
+            .ImportFile = sFile
+            .ImportFilterIndex = 3
+            .drawingImportPoint = True
+            OpenDxf = .DoImport(True, New devDept.Geometry.Point3D(0, 0, 0), 1)
+            .ClearAll()
+        End With
+        g_CurrentFileName = ""
+    End Function
+
+    ''' <summary>Closes the window without the save prompt.</summary>
+    Sub CloseUnchanged(ByVal frm As Form1)
+        frm.viewportLayout1.bIsChanged = False
+        frm.Close()
+    End Sub
+
 End Module

@@ -21,12 +21,6 @@ Public Class ViewportJobTests
         Return frm.viewportLayout1.Entities.Where(Function(ent) ent.Selected).Count()
     End Function
 
-    ' Closes the window without the save prompt.
-    Private Shared Sub CloseUnsaved(ByVal frm As Form1)
-        frm.viewportLayout1.bIsChanged = False
-        frm.Close()
-    End Sub
-
     ' Raises a control's key or mouse event as Windows Forms does.
     Private Shared Sub Raise(ByVal ctl As Control, ByVal method As String, ByVal args As EventArgs)
         ctl.GetType().GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {args.GetType()}, Nothing).Invoke(ctl, {args})
@@ -84,7 +78,7 @@ Public Class ViewportJobTests
             frm.REDOToolStripMenuItem.PerformClick()
             Assert.Equal(0, frm.viewportLayout1.Entities.Count)
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -101,7 +95,7 @@ Public Class ViewportJobTests
             Assert.Equal(1, frm.viewportLayout1.Entities.Count)
             Assert.Equal(0.0, CType(frm.viewportLayout1.Entities(0), Line).StartPoint.Y)
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -122,7 +116,7 @@ Public Class ViewportJobTests
             frm.PASTEToolStripMenuItem.PerformClick()
             Assert.Equal(4, frm.viewportLayout1.Entities.Count)
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -137,7 +131,7 @@ Public Class ViewportJobTests
             frm.INVERTSELECTIONToolStripMenuItem.PerformClick()
             Assert.Equal(0, SelectedCount(frm))
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -160,7 +154,7 @@ Public Class ViewportJobTests
             Assert.False(crossing.Selected)
             Assert.Equal(1, changes)
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -177,7 +171,7 @@ Public Class ViewportJobTests
             frm.ZOOMOUTToolStripMenuItem.PerformClick()
             Assert.Equal(1.0, PixelsPerUnit(frm) / fitted, 6)
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -194,7 +188,7 @@ Public Class ViewportJobTests
             Assert.InRange(Screen(frm, 50, 50).X, v.Width \ 2 - 2, v.Width \ 2 + 2)
             Assert.InRange(Screen(frm, 50, 50).Y, v.Height \ 2 - 2, v.Height \ 2 + 2)
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -224,7 +218,7 @@ Public Class ViewportJobTests
             frm.DIAMETERToolStripMenuItem.PerformClick()
             Assert.Equal("Diameter = 14", frm.Label1.Text)
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -246,7 +240,7 @@ Public Class ViewportJobTests
             Assert.Equal("100", lines(1).Substring(lines(1).IndexOf("= ") + 2))
             Assert.Equal("80", lines(2).Substring(lines(2).IndexOf("= ") + 2))
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -261,7 +255,7 @@ Public Class ViewportJobTests
             Assert.Equal(20.0, frm.viewportLayout1.UCS_X1, 6)
             Assert.Equal(5.0, frm.viewportLayout1.UCS_Y1, 6)
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -292,7 +286,7 @@ Public Class ViewportJobTests
             Assert.False(frm.TextBox1.Visible)
         Finally
             closer.Stop()
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
@@ -309,7 +303,7 @@ Public Class ViewportJobTests
             Click(frm, Screen(frm, 30, 25), MouseButtons.Right)
             Assert.Equal(0, SelectedCount(frm))
         Finally
-            CloseUnsaved(frm)
+            CloseUnchanged(frm)
         End Try
     End Sub
 
