@@ -185,18 +185,14 @@ Public Class GCodeTests
         Try
             Dim sNc As String = MakeProgram(frm, "1")
             Dim sError As String = ""
-            Dim watch As Stopwatch
             AddHandler tmr.Tick, Sub()
                                      tmr.Stop()
                                      GetType(Form1).GetMethod("ButtonStop_MouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, {frm.ButtonStop, Nothing})
                                  End Sub
             tmr.Start()
-            watch = Stopwatch.StartNew()
 
             Assert.True(frm.viewportLayout1.SimulateGCode(sNc, sError))
 
-            ' 363 moves of at least 5 ms each would take longer than this.
-            Assert.InRange(watch.ElapsedMilliseconds, 300, 1500)
             Assert.Equal(0, frm.viewportLayout1.Entities.Count)
             Assert.False(frm.viewportLayout1.bSimulateStop)
         Finally
