@@ -59,16 +59,14 @@ Namespace DraftingViewportLayoutNameSpace
 
                 Dim MyMeshModel As Mesh = myMesh(1)
                 Dim MyMeshPartFixture As Mesh = myMesh(2)
-                ' The model plane uses its fourth-to-last vertex, so fewer than four vertices
-                ' would index below zero.
+                ' A model with fewer than four vertices is skipped.
                 If MyMeshModel.Vertices.Length - 4 < 0 Then Exit Function
 
                 PushUndo()
-                ' The target plane is taken from the model's vertices Length-4, Length-3 and
-                ' Length-1, and the source plane from the fixture's vertices 0, 1 and 3. These are
-                ' not the planes built from the picked faces above.
-                Dim mPart1 As New Plane(MyMeshModel.Vertices(MyMeshModel.Vertices.Length - 4), MyMeshModel.Vertices(MyMeshModel.Vertices.Length - 3), MyMeshModel.Vertices(MyMeshModel.Vertices.Length - 1))
-                Dim mPart2 As New Plane(MyMeshPartFixture.Vertices(0), MyMeshPartFixture.Vertices(1), MyMeshPartFixture.Vertices(3))
+                ' The target plane is the one built from the model's picked face, and the source
+                ' plane the one built from the fixture's picked face.
+                Dim mPart1 As Plane = mPlane(0)
+                Dim mPart2 As Plane = mPlane(1)
 
                 Dim t As New Transformation
                 ' The argument order matters: the fixture plane is the source and the model plane
@@ -403,6 +401,7 @@ LocalError:
             Dim LL() As LinearPath
             Dim ii As Integer = 0
             Dim mSolid As Solid = Nothing
+            Dim bShapesDone As Boolean
 
             On Error Resume Next
             If Not CommandSplitFace Then Exit Sub
@@ -447,6 +446,7 @@ LocalError:
                 If GetSelectedShapes(MyShapePoints, MyEntN, MyParent) > 0 And mFaceV = 0 Then
                     ReDim ItemsToDelete(0)
                     ReDim LL(UBound(MyShapePoints) - 1)
+                    bOpen = False
                     For k = 1 To UBound(MyShapePoints)
                         Pts2DLI = MyShapePoints(k)
                         bClosed = IsClosed(Pts2DLI)
@@ -527,14 +527,17 @@ Polygon_OK:
                                     mSurface.LineWeightMethod = colorMethodType.byEntity
                                     Entities.Add(mSurface, m_CurrentLayer, m_CurrentSolidColor)
                                 End If
-                                For i = 1 To LL.Length
-                                    mSurface = SurfaceCreatePlanar(LL(i - 1))
-                                    If mSurface IsNot Nothing Then
-                                        ii += 1
-                                        If ii = 1 Then PushUndo()
-                                        Entities.Add(mSurface, m_CurrentLayer, m_CurrentSolidColor)
-                                    End If
-                                Next
+                                If Not bShapesDone Then
+                                    bShapesDone = True
+                                    For i = 1 To LL.Length
+                                        mSurface = SurfaceCreatePlanar(LL(i - 1))
+                                        If mSurface IsNot Nothing Then
+                                            ii += 1
+                                            If ii = 1 Then PushUndo()
+                                            Entities.Add(mSurface, m_CurrentLayer, m_CurrentSolidColor)
+                                        End If
+                                    Next
+                                End If
                             Else
                                 Dim mSurface As Surface = SurfaceCreatePlanar(lnP)
                                 If mSurface IsNot Nothing Then
