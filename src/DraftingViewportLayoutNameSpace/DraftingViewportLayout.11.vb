@@ -51,6 +51,8 @@ L0:         For Each l_Entity As Entity In Entities
                         Entities.Add(pA, m_CurrentLayer, m_CurrentColor)
 
                         l_Entity.Selected = False
+                        Me.Invalidate()
+                        GoTo L0
 
                     ElseIf TypeOf l_Entity Is Line Then
 
@@ -149,6 +151,8 @@ L0:         For Each l_Entity As Entity In Entities
                         nUndoCount += 1
                         If nUndoCount = 1 Then PushUndo()
 
+                        l_LinearPath.LineWeight = m_CurrentLineWeight
+                        l_LinearPath.LineWeightMethod = colorMethodType.byLayer
                         Entities.Add(l_LinearPath, m_CurrentLayer, m_CurrentColor)
                         l_Entity.Selected = False
                         Me.Invalidate()
@@ -207,7 +211,7 @@ L0:         For Each l_Entity As Entity In Entities
                         If Not IsNothing(l_Solid) Then
 
                             For Each aP As Solid.Portion In l_Solid.Portions
-                                For [iF] As Integer = 0 To System.Linq.Enumerable.Count(aP.Faces)
+                                For [iF] As Integer = 0 To System.Linq.Enumerable.Count(aP.Faces) - 1
                                     l_TempEntity = New LinearPath(New Point3D() {})
                                     Dim sloop(0) As LinearPath
 
