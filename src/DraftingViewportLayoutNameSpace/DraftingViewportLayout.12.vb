@@ -414,13 +414,14 @@ ErrHandle:
                         ' line. The trimmed lines are written back into oLinesList, so the next
                         ' corner starts from the already-shortened line and each side ends up
                         ' trimmed at both ends. The lines are removed here and only the arcs stay.
-                        For X = Entities.Count - 3 To Entities.Count - 1
+                        Dim nCount As Integer = Entities.Count
+                        For X = nCount - 1 To nCount - 3 Step -1
                             Dim oEnt As Entity = Me.Entities(X)
                             If TypeOf oEnt Is Line Then
-                                If X = Entities.Count - 3 Then
+                                If X = nCount - 3 Then
                                     oLinesList(CInt(Index1 - 1)) = CType(oEnt, Line)
                                 Else
-                                    If X = Entities.Count - 1 Then
+                                    If X = nCount - 1 Then
                                         oLinesList(CInt(Index2)) = CType(oEnt, Line)
                                     End If
                                 End If
@@ -532,7 +533,7 @@ ErrHandle:
 
                     Next
 
-                    mPlane = oSelectedPlane
+                    mPlane = BackupPlane
                 End If
             End If
 
