@@ -857,6 +857,7 @@ TryAgain:
                                 PushLast()
                             End If
 
+                            Exit Sub
                         End If
 
                     End If
@@ -1018,6 +1019,7 @@ TryAgain:
                                             surf.LineWeight = m_CurrentLineWeight
                                             surf.LineWeightMethod = colorMethodType.byLayer
                                             Me.Entities.Add(surf, m_CurrentLayer, m_CurrentSolidColor)
+                                            bOK = True
 
                                         End If
 
@@ -1025,6 +1027,12 @@ TryAgain:
 
                                     bIsChanged = True
 
+                                End If
+
+                                If bOK = False Then
+                                    For i = 1 To UBound(SolsN)
+                                        Me.Entities(SolsN(i)).Selected = False
+                                    Next i
                                 End If
 
                             Else
@@ -2145,7 +2153,7 @@ TryAgain:
 
                     ElseIf drawingAlignedDim And points.Count = 3 Then
 
-                        Dim myDim As New LinearDim(mPlane, points(0), points(1), current, Me.dimTextHeight)
+                        Dim myDim As New LinearDim(drawingPlane, points(0), points(1), current, Me.dimTextHeight)
 
                         AddAndRefresh(myDim, m_CurrentLayer, m_CurrentColor)
 
