@@ -134,7 +134,7 @@ Partial Friend Class DraftingViewportLayout
             PushUndo()
             Dim diffSolids() As Solid
             diffSolids = Solid.Intersection(solids(1), solids(2), 0)
-            If diffSolids IsNot Nothing Then
+            If diffSolids IsNot Nothing AndAlso diffSolids.Length > 0 Then
                 ' Only the first intersection piece is added.
                 Me.Entities.Add(diffSolids(0), m_CurrentLayer, m_CurrentSolidColor)
                 Me.DeleteSelectedEntities()
@@ -175,6 +175,8 @@ Partial Friend Class DraftingViewportLayout
                     ReDim Preserve solids(n - 1)
                     solids(n - 1) = CType(CType(e, Mesh).ConvertToSolid, Solid).Clone
                     e.Selected = True
+                Else
+                    e.Selected = False
                 End If
             Else
                 e.Selected = False
@@ -185,7 +187,7 @@ Partial Friend Class DraftingViewportLayout
             ' All gathered solids are merged in one call, which may return several separate
             ' solids.
             diffSolids = Solid.Union(solids)
-            If diffSolids IsNot Nothing Then
+            If diffSolids IsNot Nothing AndAlso diffSolids.Length > 0 Then
                 If ret = False Then
                     PushUndo()
                 End If
@@ -252,6 +254,7 @@ Partial Friend Class DraftingViewportLayout
             ' (1,2), (1,3) and (2,3).
             For m = 1 To cnt - 1
                 For n = m + 1 To cnt
+                    If solids(m - 1) Is Nothing OrElse solids(n - 1) Is Nothing Then Continue For
                     Dim diffSolids() As Solid
                     diffSolids = Solid.Union(solids(m - 1), solids(n - 1), 0)
                     If diffSolids IsNot Nothing Then
@@ -266,6 +269,9 @@ Partial Friend Class DraftingViewportLayout
                             Me.Entities.AddRange(diffSolids, m_CurrentLayer, m_CurrentSolidColor)
                             Me.Entities.Remove(srcEntities(m - 1))
                             Me.Entities.Remove(srcEntities(n - 1))
+                            solids(m - 1) = diffSolids(0)
+                            srcEntities(m - 1) = diffSolids(0)
+                            solids(n - 1) = Nothing
                             ret = True
                         End If
                     End If
