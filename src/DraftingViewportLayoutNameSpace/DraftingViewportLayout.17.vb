@@ -1,5 +1,6 @@
 #Region "Imports"
 Imports System.ComponentModel
+Imports System.Linq
 
 Imports devDept.Geometry
 Imports devDept.Graphics
@@ -49,8 +50,8 @@ Partial Friend Class DraftingViewportLayout
         Dim SegmentAlreadyDone() As Boolean
         Dim oSingleSegment As devDept.Eyeshot.Entities.Line = Nothing
 
-        ' From here on, a failing statement is skipped and execution continues with the next one.
-        On Error Resume Next
+        ' From here on, a failing statement ends the function, which then reports failure.
+        On Error GoTo L0
         Dim oSolid As devDept.Eyeshot.Entities.Solid = Nothing
 
         NumProfSel = 0
@@ -59,7 +60,7 @@ Partial Friend Class DraftingViewportLayout
 
         ' Entities that are not selected, not on the current layer, or not a surface, mesh or
         ' solid are deselected as a side effect.
-        For Each oEntity In Entities
+        For Each oEntity In Entities.ToArray()
             oSolid = Nothing
             SpreadLayerName = GetLayerName(oEntity)
             If oEntity.Selected And SpreadLayerName = ModGeneral.m_CurrentLayer Then
@@ -356,6 +357,10 @@ Partial Friend Class DraftingViewportLayout
 
         ' True when at least one usable entity was found, even if it produced no lines.
         DoSpread = (NumProfSel > 0)
+        Exit Function
+L0:
+        ShowErrorMessage(Err.Description, "Function DoSpread", "DraftingViewportLayout.vb")
+        DoSpread = False
 
     End Function
 #End Region 'SpreadLine
