@@ -119,13 +119,14 @@ Partial Friend Class DraftingViewportLayout
                     Dim ln As New LinearPath(TmpPoint3D)
                     ln.LineWeight = m_CurrentLineWeight
                     ln.LineWeightMethod = colorMethodType.byEntity
-                    ' This runs only before the first path is added, since Pedit becomes True
-                    ' right after. Without bOnlyClosed the whole selection is deleted here. With
-                    ' it, the source entities of shape k are deselected and their indices are
-                    ' queued in IndexArr for removal at the end.
+                    ' Without bOnlyClosed the whole selection is deleted once, before the first
+                    ' path is added, since Pedit becomes True right after. With it, the source
+                    ' entities of each shape k are deselected and their indices are queued in
+                    ' IndexArr for removal at the end.
                     If Not Pedit Then
                         If bOnlyClosed = False Then DeleteSelectedEntities()
-                        If bOnlyClosed = True Then 'Pedit Join Closed Objects Only
+                    End If
+                    If bOnlyClosed = True Then 'Pedit Join Closed Objects Only
                             For j = 1 To UBound(Verts)
                                 If Verts(j) = k Then
                                     Entities(intHandle(j)).Selected = False
@@ -133,7 +134,6 @@ Partial Friend Class DraftingViewportLayout
                                     IndexArr(UBound(IndexArr)) = intHandle(j)
                                 End If
                             Next
-                        End If
                     End If
                     ln.Selected = bSelectResult
                     Entities.Add(ln, m_CurrentLayer, m_CurrentColor)
@@ -350,6 +350,7 @@ Partial Friend Class DraftingViewportLayout
         ' Element 0 of IndexArr is a placeholder and is skipped. Removal waits until every new
         ' path has been added at the end of Entities, so the queued indices still point at the
         ' source entities.
+        Array.Sort(IndexArr)
         For j = UBound(IndexArr) To 1 Step -1
             Entities.Remove(Entities(IndexArr(j)))
         Next
