@@ -105,6 +105,8 @@ Partial Friend Class DraftingViewportLayout
             End If
         Next
 
+        ReDim Preserve aEnt(nSelNumb - 1)
+
         'NOW BUILD THE RETURN ARRAY.
         nSelNumb = 0
         nCount = Entities.Count
@@ -305,6 +307,9 @@ StartAgain:
                             If oSolid.Portions.Count > 3 Then
                                 'ReDim the array.
                                 ReDim aoWorkingSolid(0)
+                                nSpace = 0
+                                CylIntersect = Nothing
+                                bIsNotSuccesfull = False
 
                                 nRegMax = 1
                                 nPortion = 0
@@ -396,6 +401,7 @@ StartAgain:
                                         End If
                                     Else
 
+                                        If oSolid.Portions.Count <= nPortion Then Exit Do
                                         aoWorkingSolid(nPortion) = oSolid.Portions(nPortion)
 
                                         nRegMax = nRegMax - oSolid.Portions(nPortion).Faces.Count
@@ -551,6 +557,7 @@ StartAgain:
                         oMesh = oEnt0
                         '============================================================================================================================
                         'SEARCHING FOR MESH COMPOSED BY RING CURVE AND PLANAR SURFACES.
+                        oSolid = Nothing
                         Dim meshNoHoles As Mesh = Me.FillMeshHoles(oMesh)
 
                         If meshNoHoles IsNot Nothing Then
@@ -565,10 +572,12 @@ StartAgain:
                             ReDim Preserve oEnt(nSelNumb - 1)
                             oEnt(nSelNumb - 1) = oEnt0
 
+                            oEnt0.Selected = False
                             Entities.Add(meshNoHoles, m_CurrentLayer, m_CurrentSolidColor)
                             ' Cleared so that the solid branch below does not also handle this
                             ' mesh.
                             oSolid = Nothing
+                            GoTo StartAgain
 
                         End If
 
@@ -670,9 +679,11 @@ StartAgain:
                                     'New line weight must be assigned to solid
                                     oNewSod.LineWeight = m_CurrentLineWeight
                                     oNewSod.LineWeightMethod = colorMethodType.byLayer
+                                    oNewSod.Selected = False
 
                                     Entities.Add(oNewSod, m_CurrentLayer, m_CurrentSolidColor)
                                     RemoveAllHoles = True
+                                    GoTo StartAgain
                                 End If
                             End If
                         Else
