@@ -171,6 +171,7 @@ err_Sub:
                         Next
                         ptscnt = ptscnt - 1
                         ReDim Preserve smoothedMesh.Vertices(ptscnt - 1)
+                        i2 = i2 - 1
                     End If
                     i2 = i2 + 1
                 Loop
