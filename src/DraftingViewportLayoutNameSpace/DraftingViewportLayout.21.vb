@@ -54,6 +54,8 @@ Partial Friend Class DraftingViewportLayout
             If ConnectedV_Alternative Is Nothing Then
                 Exit Function
             End If
+        Else
+            ConnectedV_Alternative = myMesh
         End If
 
         '*******************************************************************
@@ -313,10 +315,11 @@ Err_:
         GetSelectionBox(mLoc, selectionBox)
         Me.Entities.Add(mP)
         Dim foundIndex() As Integer = Me.GetAllVisibleEntities(selectionBox, True)
-        ' The point just added sits at the last index, so the hits are scanned from the end.
+        Me.Entities.Remove(mP)
+        ' The point sat at the last index before it was removed, so the hits are scanned from the end.
         ' Finding it means the plane's midpoint is not hidden at its own screen position.
         For i As Integer = foundIndex.Length To 1 Step -1
-            If foundIndex(i - 1) = Me.Entities.Count - 1 Then
+            If foundIndex(i - 1) = Me.Entities.Count Then
                 Return True
             End If
         Next i
