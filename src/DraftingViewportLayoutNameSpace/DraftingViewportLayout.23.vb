@@ -55,7 +55,7 @@ Partial Friend Class DraftingViewportLayout
         FacePlane.CreateFromPoints(Vn(0), Vn(1), Vn(2))
 
         If FacePlane.IsValid = False Then
-            For I = 3 To Vn.Length
+            For I = 3 To Vn.Length - 1
                 FacePlane.CreateFromPoints(Vn(0), Vn(1), Vn(I))
                 If FacePlane.IsValid = True Then Exit For
             Next
@@ -110,7 +110,7 @@ MyLabelError:
         FacePlane.CreateFromPoints(Vn(0), Vn(1), Vn(2))
 
         If FacePlane.IsValid = False Then
-            For I = 3 To Vn.Length
+            For I = 3 To Vn.Length - 1
                 FacePlane.CreateFromPoints(Vn(0), Vn(1), Vn(I))
                 If FacePlane.IsValid = True Then Exit For
             Next
@@ -319,7 +319,7 @@ MyLabelError:
                 RefXY = CT.Y
                 RefXZ = CT.Z
 
-                CT = New Point3D(0, 0, DIST)
+                CT = New Point3D(DIST, 0, 0)
 
                 CT.TransformBy(ObjectManipulatorTransformationBase)
 
@@ -354,7 +354,6 @@ MyLabelError:
                 RefYZ = CT.Z
         End Select
         CurrP2 = DistanceLines(2).EndPoint.Clone
-        CurrP2.TransformBy(ObjectManipulator.Transformation)
 
         CurrP2X = CurrP2.X
         CurrP2Y = CurrP2.Y
@@ -386,18 +385,18 @@ MyLabelError:
         ' The axis's own Euler difference is accepted if its size matches the angle, or 360 minus
         ' it, within 0.0001. Otherwise the X, Y and Z differences are tried in turn, and the first
         ' match replaces the angle, sign included. If none match, the plane-signed angle stays.
-        If Math.Abs(Math.Abs(Val2) - Math.Abs(GetAxisTransformationRotation)) < 0.0001 Or Math.Abs(Math.Abs(Val2) - Math.Abs(360 - GetAxisTransformationRotation)) < 0.0001 Then
+        If Math.Abs(Math.Abs(Val2) - Math.Abs(GetAxisTransformationRotation)) < 0.0001 Or Math.Abs(Math.Abs(Val2) - Math.Abs(360 - Math.Abs(GetAxisTransformationRotation))) < 0.0001 Then
         Else
             Val2 = (Rx2 - Rx)
-            If Math.Abs(Math.Abs(Val2) - Math.Abs(GetAxisTransformationRotation)) < 0.0001 Or Math.Abs(Math.Abs(Val2) - Math.Abs(360 - GetAxisTransformationRotation)) < 0.0001 Then
+            If Math.Abs(Math.Abs(Val2) - Math.Abs(GetAxisTransformationRotation)) < 0.0001 Or Math.Abs(Math.Abs(Val2) - Math.Abs(360 - Math.Abs(GetAxisTransformationRotation))) < 0.0001 Then
                 GetAxisTransformationRotation = (Val2)
             Else
                 Val2 = (Ry2 - Ry)
-                If Math.Abs(Math.Abs(Val2) - Math.Abs(GetAxisTransformationRotation)) < 0.0001 Or Math.Abs(Math.Abs(Val2) - Math.Abs(360 - GetAxisTransformationRotation)) < 0.0001 Then
+                If Math.Abs(Math.Abs(Val2) - Math.Abs(GetAxisTransformationRotation)) < 0.0001 Or Math.Abs(Math.Abs(Val2) - Math.Abs(360 - Math.Abs(GetAxisTransformationRotation))) < 0.0001 Then
                     GetAxisTransformationRotation = (Val2)
                 Else
                     Val2 = (Rz2 - Rz)
-                    If Math.Abs(Math.Abs(Val2) - Math.Abs(GetAxisTransformationRotation)) < 0.0001 Or Math.Abs(Math.Abs(Val2) - Math.Abs(360 - GetAxisTransformationRotation)) < 0.0001 Then
+                    If Math.Abs(Math.Abs(Val2) - Math.Abs(GetAxisTransformationRotation)) < 0.0001 Or Math.Abs(Math.Abs(Val2) - Math.Abs(360 - Math.Abs(GetAxisTransformationRotation))) < 0.0001 Then
                         GetAxisTransformationRotation = (Val2)
                     Else
                     End If
@@ -439,7 +438,7 @@ MyLabelError:
         RefP1Z = RefP.Z
         ' The plane passes through the base origin and through base points 10 units along the two
         ' local axes other than the move axis, so it is perpendicular to the move axis in the base
-        ' frame. Sn records which side of it the current point 10 units along the move axis lies
+        ' frame. Sn records which side of it the current origin lies
         ' on.
         Select Case ObjectManipulatoractionAxis
             Case Vector3D.AxisX
@@ -457,7 +456,7 @@ MyLabelError:
                 RefP3X = RefP.X
                 RefP3Y = RefP.Y
                 RefP3Z = RefP.Z
-                RefP = New Point3D(10, 0, 0)
+                RefP = New Point3D(0, 0, 0)
 
                 RefP.TransformBy(ObjectManipulator.Transformation)
 
@@ -479,7 +478,7 @@ MyLabelError:
                 RefP3X = RefP.X
                 RefP3Y = RefP.Y
                 RefP3Z = RefP.Z
-                RefP = New Point3D(0, 10, 0)
+                RefP = New Point3D(0, 0, 0)
 
                 RefP.TransformBy(ObjectManipulator.Transformation)
 
@@ -501,7 +500,7 @@ MyLabelError:
                 RefP3X = RefP.X
                 RefP3Y = RefP.Y
                 RefP3Z = RefP.Z
-                RefP = New Point3D(0, 0, 10)
+                RefP = New Point3D(0, 0, 0)
 
                 RefP.TransformBy(ObjectManipulator.Transformation)
 
