@@ -330,6 +330,14 @@ Partial Friend Class DraftingViewportLayout
         Exit Sub
 PROC_ERR:
         ShowErrorMessage(Err.Description, "Sub CreateCompositeCurve", "DraftingViewportLayout.vb")
+        If CurveCollection.Count > 0 Then
+            For Each c As devDept.Eyeshot.Entities.ICurve In CurveCollection
+                Me.Entities.Add(DirectCast(c, devDept.Eyeshot.Entities.Entity))
+            Next
+            CurveCollection.Clear()
+            Me.Invalidate()
+            Exit Sub
+        End If
         Resume Next
     End Sub
     Public Function SelectAll2D() As Integer
