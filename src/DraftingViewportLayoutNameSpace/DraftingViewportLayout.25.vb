@@ -64,9 +64,11 @@ Partial Friend Class DraftingViewportLayout
                             If IsClosed(mCurrShape) Then
                                 Dim mPolyline As LinearPath = New LinearPath(mCurrShape)
                                 mOffsetLine = GetPolylineOffset(mP1, OffsetDistance, mPolyline.Vertices)
-                                mCount = mCount + 1
-                                ReDim Preserve OffsetEntities(mCount)
-                                OffsetEntities(mCount) = mOffsetLine
+                                If Not mOffsetLine Is Nothing Then
+                                    mCount = mCount + 1
+                                    ReDim Preserve OffsetEntities(mCount)
+                                    OffsetEntities(mCount) = mOffsetLine
+                                End If
                             End If
                         Next j
                         mEval = False
@@ -191,7 +193,7 @@ GetSelection:
                     mPt2.Y = mY
                     mCount = mCount + 1
                     ReDim Preserve OffsetEntities(mCount)
-                    OffsetEntities(mCount) = New Arc(mPlane, mCenter, mPt1, mPt2)
+                    OffsetEntities(mCount) = New Arc(mPlane, GetRealPlanePoint(mCenter), GetRealPlanePoint(mPt1), GetRealPlanePoint(mPt2))
                     OffsetEntities(mCount).Regen(0.01)
                 ElseIf TypeOf MyEntity Is Circle Then
                     Dim mCircle As Circle = CType(MyEntity, Circle)
