@@ -467,6 +467,7 @@ ErrHandler:
                     If HidenEntitiesVertices Is Nothing Then
                         HidenEntitiesVertices = New List(Of Entities.LinearPath)
                     End If
+                    MySolid = Nothing
                     Dim StartMesh As Entities.Surface = e
                     ' Surfaces with more than RARELYVISIBLE (50) vertices get no outline.
                     If StartMesh.Vertices.Count > RARELYVISIBLE Then
