@@ -11,13 +11,14 @@ Partial Friend Class DraftingViewportLayout
     Inherits devDept.Eyeshot.ViewportLayout
     ''' <summary>
     ''' Adds a transformed copy of every selected entity on the current layer and never touches the
-    ''' originals. Returns True if at least one copy was added. Planar types are rebuilt from
+    ''' originals. Returns True if at least one copy was added and none failed. Planar types are rebuilt from
     ''' working-plane points through mat2d. All other types are cloned and moved with
     ''' MyTransformation in real coordinates, so both arguments must describe the same motion.
     ''' </summary>
     Private Function Tranform2DSelectedObjects(mat2d(,) As Double, ByVal MyTransformation As Transformation) As Boolean
         On Error GoTo PROC_ERR
         Dim Transformed As Boolean = False
+        Dim HadError As Boolean = False
         Dim P1 As New Point3D
         Dim P2 As New Point3D
         Dim Vertexr As New Point3D
@@ -100,8 +101,10 @@ Partial Friend Class DraftingViewportLayout
                     P1.X = EllipsePlanePoint.X
                     P1.Y = EllipsePlanePoint.Y
                     oMath.Transform2xy(P1.X, P1.Y, mat2d)
-                    ' Only the centre is transformed. Both radii are carried over unchanged.
-                    Dim NewEllipse As New Ellipse(mPlane, GetRealPlanePoint(P1), EellipsePlaneRadiusX, EellipsePlaneRadiusY)
+                    ' The copy is the original moved with MyTransformation, so its axes turn with it.
+                    Dim NewEllipse As Ellipse = CType(MyEllipse.Clone, Ellipse)
+                    NewEllipse.TransformBy(MyTransformation)
+                    NewEllipse.Selected = False
                     NewEllipse.Regen(0.01)
                     Me.AddAndRefresh(NewEllipse, m_CurrentLayer, m_CurrentColor)
                     Transformed = True
@@ -131,12 +134,14 @@ Partial Friend Class DraftingViewportLayout
                         ' vertices are transformed. For example, 5 stored vertices give 4
                         ' transformed ones, plus a copy of the first.
                         VerticesCount = MyCurve.Vertices.Count - 1
+                    Else
+                        VerticesCount = MyCurve.Vertices.Count
                     End If
                     ReDim vertices(VerticesCount - 1)
                     Dim NewCurve As LinearPath
                     For i = 1 To VerticesCount
                         P1 = GetWorkingPlanePoint(MyCurve.Vertices(i - 1))
-                        P2 = GetWorkingPlanePoint(MyCurve.Vertices(i))
+                        P2 = GetWorkingPlanePoint(MyCurve.Vertices(Math.Min(i, MyCurve.Vertices.Count - 1)))
                         oMath.Transform2xy(P1.X, P1.Y, mat2d)
                         vertices(i - 1) = New Point3D
                         vertices(i - 1).X = P1.X
@@ -157,12 +162,14 @@ Partial Friend Class DraftingViewportLayout
                     Dim MyCurve As CompositeCurve = CType(ent, CompositeCurve)
                     If MyCurve.IsClosed = True Then
                         VerticesCount = MyCurve.Vertices.Count - 1
+                    Else
+                        VerticesCount = MyCurve.Vertices.Count
                     End If
                     ReDim vertices(VerticesCount - 1)
                     Dim NewCurve As LinearPath
                     For i = 1 To VerticesCount
                         P1 = GetWorkingPlanePoint(MyCurve.Vertices(i - 1))
-                        P2 = GetWorkingPlanePoint(MyCurve.Vertices(i))
+                        P2 = GetWorkingPlanePoint(MyCurve.Vertices(Math.Min(i, MyCurve.Vertices.Count - 1)))
                         oMath.Transform2xy(P1.X, P1.Y, mat2d)
                         vertices(i - 1) = New Point3D
                         vertices(i - 1).X = P1.X
@@ -191,10 +198,11 @@ Partial Friend Class DraftingViewportLayout
                 End If
             End If
         Next EntityIndex
-        Tranform2DSelectedObjects = Transformed
+        Tranform2DSelectedObjects = Transformed And Not HadError
         Exit Function
 PROC_ERR:
         Call ShowErrorMessage(Err.Description, "Function Tranform2DSelectedObjects", "DraftingViewportLayout.vb")
+        HadError = True
         ' An error is reported and execution resumes at the next statement, so the remaining
         ' entities are still processed.
         Resume Next
@@ -217,7 +225,7 @@ PROC_ERR:
         Dim MirrorDirection As Vector3D = New Vector3D(LocalMirrorLine.StartPoint, LocalMirrorLine.EndPoint)
         ' The plane contains the mirror line and the Z axis, so reflecting through it mirrors
         ' across the line within the drawing plane.
-        Dim P1 As New Plane(LocalMirrorLine.StartPoint, MirrorDirection, Vector3D.AxisZ)
+        Dim P1 As New Plane(LocalMirrorLine.StartPoint, MirrorDirection, mPlane.AxisZ)
         MoveTransformation.Mirror(P1)
         ' Originals are left in place here whatever KeepOriginal says.
         Tranform2DSelectedObjects(mat2d, MoveTransformation)
@@ -370,7 +378,7 @@ PROC_ERR:
         MoveVector = New Vector3D(LocalMoveLine.X, LocalMoveLine.Y)
         ' Angle is in degrees. Eyeshot needs radians, while Rot2dMat takes the degree value as
         ' given.
-        MoveTransformation.Rotation(oMath.DegreesToRadians(Angle), MoveVector)
+        MoveTransformation.Rotation(oMath.DegreesToRadians(Angle), mPlane.AxisZ, LocalMoveLine)
         If Tranform2DSelectedObjects(mat2d, MoveTransformation) = True Then
             ' Originals are removed only when at least one copy was made, as in DoMove.
             If KeepOriginal = False Then
