@@ -52,7 +52,8 @@ Partial Friend Class DraftingViewportLayout
             oMCP = (Me.Entities(k))
             newLayer = GetLayerName(oMCP)
             ' Only entities that are both selected and on the current layer are scaled. Selected
-            ' entities of any other type get no scaled copy here.
+            ' entities of any other type or layer get no scaled copy here and are deselected, so
+            ' they are kept.
             If oMCP.Selected = True And newLayer = m_CurrentLayer Then
                 If TypeOf oMCP Is Entities.Point Then
                     oP = CType(CType(oMCP, Entities.Point).Clone, Entities.Point)
@@ -102,7 +103,11 @@ Partial Friend Class DraftingViewportLayout
                     oSU = CType(CType(oMCP, Surface).Clone, Surface)
                     oSU.TransformBy(oXForm)
                     Me.Entities.Add(oSU, m_CurrentLayer, m_CurrentSolidColor)
+                Else
+                    oMCP.Selected = False
                 End If
+            Else
+                oMCP.Selected = False
             End If
         Next
 
