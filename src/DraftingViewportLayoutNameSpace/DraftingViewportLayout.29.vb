@@ -68,6 +68,7 @@ Partial Friend Class DraftingViewportLayout
         For Cnt = 0 To Entities.Count - 1
             Dim Entity As Entity = Entities(Cnt)
             Dim layerName As String = GetLayerName(Entity)
+            If (Entity.Selected) And (layerName <> m_CurrentLayer) Then Entity.Selected = False
             ' Only selected entities on the current layer are copied. Copies take the current
             ' layer and colour, not those of the original.
             If (Entity.Selected) And (layerName = m_CurrentLayer) Then
