@@ -257,6 +257,7 @@ MyError:
         Dim MyMax, MyMin As Double
         Dim VertexfoundArr() As Boolean
         Dim Vertexfound As Boolean
+        Dim bFoundAny As Boolean
         Dim tot As Integer
         Dim AllFacesv As Point3D()
         Dim PrevTot As Integer
@@ -272,6 +273,7 @@ MyError:
         For s1 = 0 To FaceEntityIndexes.Length - 1
             ent = FaceEntityIndexes(s1)
             If ent Is Nothing Then Continue For
+            Vertexfound = False
 
             If TypeOf ent Is Mesh Then
                 Dim ms As Mesh = CType(ent, Mesh)
@@ -379,6 +381,7 @@ MyError:
                     Next
                 Next
                 If Vertexfound = True Then
+                    bFoundAny = True
                     solid1.LayerName = UCase(ModGeneral.m_CurrentLayer)
                     solid1.Color = ModGeneral.m_CurrentSolidColor
                     ' The original entity is removed only when rebuilding returns an entity.
@@ -394,7 +397,7 @@ MyError:
                 End If
             End If
         Next
-        Return Vertexfound
+        Return bFoundAny
 MyError:
         Resume Next
     End Function
