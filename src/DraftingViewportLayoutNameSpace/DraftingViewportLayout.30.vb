@@ -61,6 +61,10 @@ Namespace DraftingViewportLayoutNameSpace
                 ' Every edge is added again as its own Line. A polyline of 4 vertices (3 edges)
                 ' comes back as 4 lines, with the picked edge split in two.
                 For op = 1 To MyPolyline.Vertices.Count - 1
+                    If SplitPolylineEdge = op And (MyPolyline.Vertices(op - 1) = MySplitPoint Or MyPolyline.Vertices(op) = MySplitPoint) Then Return False
+                Next op
+
+                For op = 1 To MyPolyline.Vertices.Count - 1
                     Dim DrwLine As Line
                     DrwLine = New Line(MyPolyline.Vertices(op - 1), MyPolyline.Vertices(op))
 
