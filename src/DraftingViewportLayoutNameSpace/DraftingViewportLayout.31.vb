@@ -212,7 +212,8 @@ Partial Friend Class DraftingViewportLayout
                 End If
 
                 For u = 1 To iVal
-                    If oMath.CheckPointOnArc(Center.X, Center.Y, a.X, a.Y, b.X, b.Y, dblIntX(u), dblIntY(u)) = True Then
+                    If oMath.CheckPointOnArc(Center.X, Center.Y, a.X, a.Y, b.X, b.Y, dblIntX(u), dblIntY(u)) = True And _
+                       oMath.CheckPointOnArc(mOc.X, mOc.Y, mSP.X, mSP.Y, mEP.X, mEP.Y, dblIntX(u), dblIntY(u)) = True Then
                         iCount = iCount + 1
 
                         ReDim Preserve dblx(iCount)
@@ -481,6 +482,7 @@ Partial Friend Class DraftingViewportLayout
 
                                 ReDim TrimLineSeg(UboundDblX(KX1) - 2)
                                 ReDim TrimLineColor(UboundDblX(KX1) - 2)
+                                m = UboundDblX(KX1) - 1
 
                                 For v = 1 To UboundDblX(KX1) - 2
                                     TrimLineSeg(v - 1) = LineToSegment(GetRealPlanePoint(New Geometry.Point3D(KX1(v), KY1(v), KZ1(v))), GetRealPlanePoint(New Geometry.Point3D(KX1(v + 1), KY1(v + 1), KZ1(v + 1))))
@@ -512,12 +514,12 @@ Partial Friend Class DraftingViewportLayout
                                 Call oMath.GetArcVertices(GetWorkingPlanePoint(ar.StartPoint).X, GetWorkingPlanePoint(ar.StartPoint).Y, GetWorkingPlanePoint(ar.EndPoint).X, GetWorkingPlanePoint(ar.EndPoint).Y, GetWorkingPlanePoint(ar.Center).X, GetWorkingPlanePoint(ar.Center).Y, 60, KX1, KY1, KZ1, True)
 
 
-                                ReDim TrimLineSeg(UboundDblX(KX1) - 2)
-                                ReDim TrimLineColor(UboundDblX(KX1) - 2)
+                                ReDim Preserve TrimLineSeg(m + UboundDblX(KX1) - 2)
+                                ReDim Preserve TrimLineColor(m + UboundDblX(KX1) - 2)
 
                                 For v = 1 To UboundDblX(KX1) - 2
-                                    TrimLineSeg(v - 1) = LineToSegment(GetRealPlanePoint(New Geometry.Point3D(KX1(v), KY1(v), KZ1(v))), GetRealPlanePoint(New Geometry.Point3D(KX1(v + 1), KY1(v + 1), KZ1(v + 1))))
-                                    TrimLineColor(v - 1) = Me.TrimEntityRealColor
+                                    TrimLineSeg(m + v - 1) = LineToSegment(GetRealPlanePoint(New Geometry.Point3D(KX1(v), KY1(v), KZ1(v))), GetRealPlanePoint(New Geometry.Point3D(KX1(v + 1), KY1(v + 1), KZ1(v + 1))))
+                                    TrimLineColor(m + v - 1) = Me.TrimEntityRealColor
                                 Next
 
                             End If
