@@ -84,6 +84,10 @@ Partial Friend Class DraftingViewportLayout
         ' Angle is the direction from the pick point to the center. Candidates are ranked by how
         ' close their own direction to the center is to this one.
         oMath.LineInclination(mP.X, mP.Y, Center.X, Center.Y, Angle)
+        ' sSign3 records the side of the line from the center through the pick on which each
+        ' crossing lies.
+        pntA2 = Center
+        pntA3 = mP
 
         For nEntity = 0 To Entities.Count - 1
             ent = Entities(nEntity)
@@ -302,15 +306,17 @@ Partial Friend Class DraftingViewportLayout
             Dim pnt12 As New Point3D
             Dim pnt13 As New Point3D
             Dim pnt14 As New Point3D
-            ' Index1 is the first later crossing more than 0.5 away from crossing 1 in X or Y.
+            ' Index1 is the first later crossing more than 0.5 away from crossing 1 in X or Y and
+            ' on the other side of the line from the center through the pick.
             ' This keeps near-duplicates from giving a zero-length arc. For example, (10, 0) and
             ' (10.3, 0.2) differ by only 0.3 and 0.2, so that point is passed over. If no point
-            ' differs, Index1 stays 2.
+            ' qualifies, Index1 stays 2.
             Dim Index1 As Integer = 2
             If nCount > 2 Then
                 For i = 2 To nCount Step 1
-                    If System.Math.Abs(Xint(1) - Xint(i)) > 0.5 Or _
-                       System.Math.Abs(Yint(1) - Yint(i)) > 0.5 Then
+                    If (System.Math.Abs(Xint(1) - Xint(i)) > 0.5 Or _
+                       System.Math.Abs(Yint(1) - Yint(i)) > 0.5) And _
+                       sSign3(i) <> sSign3(1) Then
                         Index1 = i
                         Exit For
                     End If
