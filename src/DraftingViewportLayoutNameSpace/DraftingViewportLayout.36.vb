@@ -80,9 +80,9 @@ Partial Friend Class DraftingViewportLayout
             p4 = GetWorkingPlanePoint(L2.EndPoint)
             oPoint = GetIntersectionPoint(P1, P2, p3, p4)
             If Not oPoint Is Nothing Then
-                ' An intersection on an existing endpoint means the lines already meet there, so
+                ' An intersection on an endpoint of both lines means the lines already meet there, so
                 ' nothing is replaced and the originals stay.
-                If oPoint = P1 Or oPoint = P2 Or oPoint = p3 Or oPoint = p4 Then
+                If (oPoint = P1 Or oPoint = P2) And (oPoint = p3 Or oPoint = p4) Then
                     Exit Sub
                 End If
                 ' The originals go first, and the two new pieces are then added in their place.
