@@ -277,6 +277,7 @@ Add0:
             If FaceV.Count = 0 Or sfac = 0 Then Return False
 
             ' facenum is the position in Entities and is what m_FaceS stores.
+            SW = 0
             For facenum = 0 To MyBase.Entities.Count - 1
 
                 DeleteByFaceFound = False
@@ -322,7 +323,6 @@ Add0:
 
                             pl += 1
                             SF = -1
-                            SW = 0
                             For Ps = 0 To Portion.Faces.Length - 1
                                 DeleteByFaceFound = False
                                 For j = 1 To sfac
@@ -418,7 +418,7 @@ Add0:
                 End If
 
             Else
-                If bInitUndo = True And SF = 0 And Not curEnt Is Nothing Then
+                If bInitUndo = True And SF <= 0 And Not curEnt Is Nothing Then
                     'selected entity delete
                     curEnt.Selected = True
                     MyBase.Entities.DeleteSelected()
@@ -508,7 +508,7 @@ SkipThis:
 
             On Error GoTo SkipThis
 
-            For facenum = 0 To MyBase.Entities.Count - 1
+            For facenum = MyBase.Entities.Count - 1 To 0 Step -1
                 ' Only selected entities on the current layer are split, and only Mesh or Solid
                 ' entities.
                 bSelected = MyBase.Entities(facenum).Selected
@@ -597,7 +597,7 @@ SkipThis:
             ' With no recorded face there is no entity to split.
             If sfac = 0 Then Return False
 
-            For facenum = 0 To MyBase.Entities.Count - 1
+            For facenum = MyBase.Entities.Count - 1 To 0 Step -1
 
                 SplitByFaceFound = False
 
