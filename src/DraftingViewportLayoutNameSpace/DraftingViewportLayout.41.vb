@@ -1016,12 +1016,15 @@ Partial Class DraftingViewportLayout
                                     NewEntity.LineWeight = m_CurrentLineWeight
                                     NewEntity.LineWeightMethod = colorMethodType.byLayer
                                     Entities.Add(NewEntity, m_CurrentLayer, m_CurrentSolidColor)
+                                    Revolve = True
                                 End If
                             Next
 
                             bIsChanged = True
                         End If
-                    Else
+                    End If
+
+                    If Not Revolve Then
                         For j = 1 To UBound(vnList)
                             Entities(vnList(j)).Selected = False
                         Next
