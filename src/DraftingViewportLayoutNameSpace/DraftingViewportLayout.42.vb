@@ -133,6 +133,7 @@ errHandler:
         Dim g As System.Drawing.Graphics = Me.CreateGraphics()
         Dim textSize As New SizeF()
         textSize = g.MeasureString(sText, Me.m_TextFont)
+        g.Dispose()
         ' Adds 20 pixels to the measured width; 53.4 becomes 73.4, returned as 73.
         Return CInt(textSize.Width + 20.0F)
     End Function
