@@ -1062,8 +1062,8 @@ Partial Friend Class DraftingViewportLayout
                     TextBox1.Left = mouseLoc.X + TextLength(sMessages(TextBoxCurrentIndex))
                     TextBox1.Top = yTop + mouseLoc.Y + TEXTBOX_TOP * iY - TEXTBOX_HEIGHT + iY
                 Case 3
-                    TextBox1.Left = mouseLoc.X + TextLength(sMessages(TextBoxCurrentIndex))
-                    TextBox1.Top = yTop + mouseLoc.Y + TEXTBOX_TOP * iY - TEXTBOX_HEIGHT + 2 * iY
+                    Button1.Left = mouseLoc.X + 2 * iX + 33
+                    Button1.Top = yTop + mouseLoc.Y + TEXTBOX_TOP * iY - TEXTBOX_HEIGHT + 2 * iY
                 Case 4
                     Button1.Left = mouseLoc.X + 2 * iX + 33
                     Button1.Top = yTop + mouseLoc.Y + TEXTBOX_TOP * iY - TEXTBOX_HEIGHT + 3 * iY
@@ -1263,7 +1263,7 @@ Partial Friend Class DraftingViewportLayout
                 Case 2
                     TextBox1.Left = mouseLoc.X + TextLength(sMessages(TextBoxCurrentIndex))
                     TextBox1.Top = yTop + mouseLoc.Y + TEXTBOX_TOP * iY - TEXTBOX_HEIGHT + iY
-                Case 4
+                Case 3
                     Button1.Left = mouseLoc.X + 2 * iX + 65
                     Button1.Top = yTop + mouseLoc.Y + TEXTBOX_TOP * iY - TEXTBOX_HEIGHT + 2 * iY
             End Select
@@ -2163,6 +2163,8 @@ Partial Friend Class DraftingViewportLayout
         If CommandArcFillet OrElse CommandChamfer Then
             If CommandArcFillet Then
                 sMessages(1) = ModGeneral.g_oTranslator.GetText("RADIUS") & " = "
+            ElseIf CommandChamfer Then
+                sMessages(1) = ModGeneral.g_oTranslator.GetText("DISTANCE") & " = "
             End If
 
             If mPlane = Plane.XY Then
