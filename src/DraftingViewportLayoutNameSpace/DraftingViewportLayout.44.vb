@@ -393,10 +393,6 @@ ErrorHandler:
                     FindMaxMin(ax1, AlignXmax, AlignXmin)
                     FindMaxMin(ay1, AlignYmax, AlignYmin)
                 ElseIf mPlane = Plane.ZX Then
-                    AlignXmin = ent.BoxMin.Z
-                    AlignYmin = ent.BoxMin.X
-                    AlignXmax = ent.BoxMax.Z
-                    AlignYmax = ent.BoxMax.X
                     ' In ZX, Z goes into the X range and X into the Y range.
                     ax1 = ent.BoxMin.Z
                     ay1 = ent.BoxMin.X
