@@ -599,9 +599,22 @@ Partial Friend Class DraftingViewportLayout
         If dObjEntsCount <> 0 Then
             ' A single open entity is emitted at once as an open profile (row 16 = 1). It skips
             ' the merge and the self-crossing test, and returns whatever FindProfileType is. X1,
-            ' Y1 and Z1 still hold the points read last in the loop above.
+            ' Y1 and Z1 are rebuilt from that entity's stored segment data.
             If dObjEntsCount = 1 Then
                 If UBound(dObj(1).entHandles) = 1 Then
+                    For T1 = 1 To Lines_Arc_Ell_
+                        If G_P(T1) = dObj(1).entHandles(1) Then
+                            Vertices1 = SShape_Array(T1)
+                            If SShape_Type(T1) = ItemType.Line_i OrElse UboundDblX(Vertices1) < 13 Then
+                                ReDim X1(2), Y1(2), Z1(2)
+                                X1(1) = Vertices1(1) : Y1(1) = Vertices1(2) : Z1(1) = Vertices1(3)
+                                X1(2) = Vertices1(4) : Y1(2) = Vertices1(5) : Z1(2) = Vertices1(6)
+                            Else
+                                Me.GetPolyLineV(False, Vertices1, X1, Y1, Z1)
+                            End If
+                            Exit For
+                        End If
+                    Next
                     LDNewX = X1.Clone : LDNewY = Y1.Clone : LDNewZ = Z1.Clone
                     ReDim VX01(UboundDblX(X1)), VY01(UboundDblX(X1)), VZ01(UboundDblX(X1)) : ReDim InArc(UboundDblX(X1))
                     G_V_Profile_i = G_V_Profile_i + 1 : r = VLine_i : VLine_i = VLine_i + UBound(dObj(1).entHandles)
