@@ -280,7 +280,7 @@ ErrorTrap:
                     StartWork(w)
                     SetView(viewType.Trimetric, True, AnimateCamera)
                 Else
-                    Me.Clear()
+                    If bOpen Then Me.Clear()
                     Dim app As ReadFileAsync = Nothing
                     app = getReader(ImportFile)
 
@@ -382,6 +382,7 @@ ErrorTrap:
             Windows.Forms.Application.DoEvents()
             If starttime > DateAndTime.Timer Then
                 waittime = waittime - 86400
+                starttime = starttime - 86400
             End If
             If waittime > DateAndTime.Timer Then
             Else
@@ -497,8 +498,8 @@ ErrorTrap:
 
                     Next
                     ' compute copy in out
-                    NewPoint = oMath.CopyInOut(CopyOffset, meth, mpX, mpY, mpZ, X, Y, Z)
-                    If NewPoint Then
+                    If oMath.CopyInOut(CopyOffset, meth, mpX, mpY, mpZ, X, Y, Z) Then
+                        NewPoint = True
                         MyPoints.Clear()
                         For i = 1 To UBound(X)
                             dummyPoint = New Point3D()
@@ -521,6 +522,7 @@ ErrorTrap:
 
                 End If
             Next
+            If Not NewPoint Then PushLast()
         Else
             ClearAll()
         End If
