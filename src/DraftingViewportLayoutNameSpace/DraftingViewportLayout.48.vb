@@ -184,10 +184,12 @@ Partial Class DraftingViewportLayout
         TextSize = 10
 
         If OptionOriginSymbolON = False Then
+            Dim axisFont As New System.Drawing.Font("Tahoma", 10.25)
             DrawLine(wsp2, wpu1, Drawing.Color.Red, LineWidthInPixel)
-            DrawText(wsp2.X, wsp2.Y, g_oTranslator.GetText("U"), New System.Drawing.Font("Tahoma", 10.25), Drawing.Color.Red, ContentAlignment.BottomLeft)
+            DrawText(wsp2.X, wsp2.Y, g_oTranslator.GetText("U"), axisFont, Drawing.Color.Red, ContentAlignment.BottomLeft)
             DrawLine(wsp1, wpu1, Drawing.Color.Green, LineWidthInPixel)
-            DrawText(wsp1.X, wsp1.Y, g_oTranslator.GetText("V"), New System.Drawing.Font("Tahoma", 10.25), Drawing.Color.Green, ContentAlignment.BottomLeft)
+            DrawText(wsp1.X, wsp1.Y, g_oTranslator.GetText("V"), axisFont, Drawing.Color.Green, ContentAlignment.BottomLeft)
+            axisFont.Dispose()
 
             Dim newp1 As Point3D = New Point3D(UCS_X1, UCS_Y1, UCS_Z1)
             ' The U arrow mesh is rebuilt only when its tip moved since the last call. Otherwise
@@ -492,7 +494,7 @@ ErrorHandler:
         wp4 = GetRealPlanePoint(wp4)
 
         mPlaneQuad = New devDept.Eyeshot.Entities.Quad(wp1, wp2, wp3, wp4)
-        mPlaneQuad.LineWeightMethod = devDept.Eyeshot.Entities.colorMethodType.byLayer
+        mPlaneQuad.LineWeightMethod = devDept.Eyeshot.Entities.colorMethodType.byEntity
         ' The quad is drawn at half the current line weight.
         mPlaneQuad.LineWeight = m_CurrentLineWeight / 2
         mPlaneQuad.Selectable = False
