@@ -84,27 +84,27 @@ Partial Friend Class DraftingViewportLayout
                     Dim closestPt As Point3D = Nothing
                     Dim triIndex As Integer
                     If MyBase.FindClosestTriangle(CType(ent, IFace), pt, closestPt, triIndex) > 0 Then
-                        oMesh = Nothing
+                        Dim hitMesh As Mesh = Nothing
                         If TypeOf ent Is Solid Then
-                            oMesh = CType(CType(ent, Solid).ConvertToMesh(True).Clone(), Mesh)
+                            hitMesh = CType(CType(ent, Solid).ConvertToMesh(True).Clone(), Mesh)
                         ElseIf TypeOf ent Is Mesh Then
-                            oMesh = CType(CType(ent, Mesh).Clone(), Mesh)
+                            hitMesh = CType(CType(ent, Mesh).Clone(), Mesh)
                         End If
                         If Not ent.Selectable Then
-                            oMesh = Nothing
+                            hitMesh = Nothing
                         End If
-                        If oMesh IsNot Nothing Then
+                        If hitMesh IsNot Nothing Then
                             ' The first entity hit is the one that gets replaced, and the clone is
                             ' taken from it.
                             If oEntity Is Nothing Then
                                 oEntity = ent
-                                oMesh = CType(CType(ent, Mesh).Clone(), Mesh)
+                                oMesh = hitMesh
                             End If
                             ' Indices are stored from slot 1 on and slot 0 stays zero, so the
                             ' search starts at 1; otherwise triangle 0 would look already taken.
                             ' Skipping duplicates keeps triCount equal to the number of distinct
                             ' triangles the new array is sized for.
-                            If triIndices Is Nothing OrElse Array.IndexOf(triIndices, triIndex, 1) < 0 Then
+                            If ent Is oEntity AndAlso (triIndices Is Nothing OrElse Array.IndexOf(triIndices, triIndex, 1) < 0) Then
                                 triCount += 1
                                 ReDim Preserve triIndices(triCount)
                                 triIndices(triCount) = triIndex
@@ -306,11 +306,11 @@ L0:
             marginX = 0.1 * (maxX - minX)
             marginY = 0.1 * (maxY - minY)
             ' Y is flipped against the control height. X 100..300, Y 50..150 and height 600 give
-            ' margins 20 and 10, pMin = (80, 540) and pMax = (320, 460).
+            ' margins 20 and 10, pMin = (80, 560) and pMax = (320, 440).
             pMin.X = CInt(minX - marginX)
-            pMin.Y = CInt(MyBase.Height - minY - marginY)
+            pMin.Y = CInt(MyBase.Height - minY + marginY)
             pMax.X = CInt(maxX + marginX)
-            pMax.Y = CInt(MyBase.Height - maxY + marginY)
+            pMax.Y = CInt(MyBase.Height - maxY - marginY)
             GetFaceScreenZoomPoints = True
             Exit Function
         End If
@@ -387,6 +387,7 @@ L0:
                                 FaceV.Clear()
                                 Exit For
                             End If
+                            oPlane = Nothing
                         End If
                     End If
                 Next
@@ -589,7 +590,7 @@ L1:
         ' Shared by all entities, so it holds the smallest distance found so far across them.
         Dim minDist As Double = Double.MaxValue
         ' Y is flipped against the control height, as in GetFaceScreenZoomPoints.
-        Dim mousePt As New Point2D(MousePosition.X, MyBase.Height - MousePosition.Y)
+        Dim mousePt As New Point2D(MyBase.PointToClient(MousePosition).X, MyBase.Height - MyBase.PointToClient(MousePosition).Y)
         On Error Resume Next
         Dim edgeLength As Double
         For i As Integer = 0 To MyBase.Entities.Count - 1
@@ -602,14 +603,16 @@ L1:
                 ElseIf TypeOf ent Is LinearPath Then
                     Dim oPath As LinearPath = CType(ent, LinearPath)
                     For k = 1 To oPath.Vertices.Count() - 1
-                        ' Z is left at 0, so segments count in XY only: (0,0,0) to (3,4,12) adds
-                        ' 5.
+                        ' Segments count in 3D: (0,0,0) to (3,4,12) adds
+                        ' 13.
                         p1 = New Point3D()
                         p1.X = oPath.Vertices(CInt(k - 1)).X
                         p1.Y = oPath.Vertices(CInt(k - 1)).Y
+                        p1.Z = oPath.Vertices(CInt(k - 1)).Z
                         p2 = New Point3D()
                         p2.X = oPath.Vertices(CInt(k)).X
                         p2.Y = oPath.Vertices(CInt(k)).Y
+                        p2.Z = oPath.Vertices(CInt(k)).Z
                         Dim oSegLine As New devDept.Eyeshot.Entities.Line(p1, p2)
                         totalLength += oSegLine.Length()
                     Next
