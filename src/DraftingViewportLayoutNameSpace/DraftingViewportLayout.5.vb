@@ -456,7 +456,7 @@ L0:
                     ' An entity without CustomData leaves the value of the previous one unchanged.
                     If (TypeOf ent.EntityData Is CustomData) Then
                         Dim CustomData As CustomData = DirectCast(ent.EntityData, CustomData)
-                        EntityData = CustomData.Data
+                        If CustomData.Data <> "" Then EntityData = CustomData.Data
                     End If
                     ' An empty earlier value is never treated as a mismatch.
                     If EntityDataBak <> "" Then
