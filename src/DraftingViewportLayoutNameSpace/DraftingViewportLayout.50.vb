@@ -172,6 +172,8 @@ Catch_Renamed:
         MyPlane = mPlane
 
         mPlane = New Plane(Line(1).StartPoint, Line(1).EndPoint, Line(2).MidPoint)
+        If Not mPlane.IsValid Then mPlane = New Plane(Line(1).StartPoint, Line(1).EndPoint, Line(2).StartPoint)
+        If Not mPlane.IsValid Then mPlane = New Plane(Line(1).StartPoint, Line(1).EndPoint, Line(2).EndPoint)
 
         Angle = 0
         If Not mPlane.IsValid Then
