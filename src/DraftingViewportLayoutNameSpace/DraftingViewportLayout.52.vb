@@ -429,14 +429,14 @@ Partial Friend Class DraftingViewportLayout
         ' symPos_R now holds the full table width (5.5), so the title starts at the table's
         ' middle.
         newPt.X = symPos_X + x0 + symPos_R / 2
-        newPt.Y = height1 + 1.2 + fDimHeight
+        newPt.Y = height1 + 1.2 + fDimHeight + y0
         Dim oText5 As New devDept.Eyeshot.Entities.Text(Plane.XY, newPt, " " & szRevisions, fDimHeight)
         Me.Entities.Add(oText5, layerstr, iColor)
 
         'Textos relativos a la "REV"
         newPt = New Point3D
         newPt.X = symPos_X + x0
-        newPt.Y = height1 + 1 + fDimHeight
+        newPt.Y = height1 + 1 + fDimHeight + y0
         Dim oText6 As New devDept.Eyeshot.Entities.Text(Plane.XY, newPt, " " & szRev, fDimHeight)
         Me.Entities.Add(oText6, layerstr, iColor)
 
@@ -445,21 +445,21 @@ Partial Friend Class DraftingViewportLayout
         ' Header offsets are the running sums of the column widths, so each header starts at its
         ' column's left divider.
         newPt.X = symPos_X + x0 + myRevision
-        newPt.Y = height1 + 1 + fDimHeight
+        newPt.Y = height1 + 1 + fDimHeight + y0
         Dim oText7 As New devDept.Eyeshot.Entities.Text(Plane.XY, newPt, " " & szRevDescription, fDimHeight)
         Me.Entities.Add(oText7, layerstr, iColor)
 
         'Textos relativos a la "REVISION DATE"
         newPt = New Point3D
         newPt.X = symPos_X + x0 + myRevision + myRevDescription
-        newPt.Y = height1 + 1 + fDimHeight
+        newPt.Y = height1 + 1 + fDimHeight + y0
         Dim oText8 As New devDept.Eyeshot.Entities.Text(Plane.XY, newPt, " " & szRevDate, fDimHeight)
         Me.Entities.Add(oText8, layerstr, iColor)
 
         'Textos relativos a la "REVISION APPROVED"
         newPt = New Point3D
         newPt.X = symPos_X + x0 + myRevision + myRevDescription + myRevDate
-        newPt.Y = height1 + 1 + fDimHeight
+        newPt.Y = height1 + 1 + fDimHeight + y0
         Dim oText9 As New devDept.Eyeshot.Entities.Text(Plane.XY, newPt, " " & szRevApproved, fDimHeight)
         Me.Entities.Add(oText9, layerstr, iColor)
 
@@ -601,36 +601,36 @@ Partial Friend Class DraftingViewportLayout
                     For nCount = 1 To nPoints - 1
                         ' Values within 0.001 of zero are snapped to 0 so noise around the axis
                         ' doesn't make a separate station.
-                        If Math.Abs(x(nCount)) < Zero Then
-                            x(nCount) = 0
-                        End If
                         For k As Integer = nCount + 1 To nPoints
                             If x(k) < x(nCount) Then
                                 Swap(x(k), x(nCount))
                             End If
                         Next
+                        If Math.Abs(x(nCount)) < Zero Then
+                            x(nCount) = 0
+                        End If
                     Next
                     nPoints = UBound(y)
                     For nCount = 1 To nPoints - 1
-                        If Math.Abs(y(nCount)) < Zero Then
-                            y(nCount) = 0
-                        End If
                         For k As Integer = nCount + 1 To nPoints
                             If y(k) < y(nCount) Then
                                 Swap(y(k), y(nCount))
                             End If
                         Next
+                        If Math.Abs(y(nCount)) < Zero Then
+                            y(nCount) = 0
+                        End If
                     Next
                     nPoints = UBound(z)
                     For nCount = 1 To nPoints - 1
-                        If Math.Abs(z(nCount)) < Zero Then
-                            z(nCount) = 0
-                        End If
                         For k As Integer = nCount + 1 To nPoints
                             If z(k) < z(nCount) Then
                                 Swap(z(k), z(nCount))
                             End If
                         Next
+                        If Math.Abs(z(nCount)) < Zero Then
+                            z(nCount) = 0
+                        End If
                     Next
 
                     'Borrar los puntos iguales.
@@ -787,12 +787,12 @@ Partial Friend Class DraftingViewportLayout
                             pt1.X = pt1.X + fOriginX + nOffsetX + x0
 
                             'Ubicar las dimensiones fuera de la pieza
-                            pt1.Y = fw + y0 + 0.5 * fDimGap
+                            pt1.Y = fw + 0.5 * fDimGap
 
                             pt2.X = pt2.X + fOriginX + nOffsetX + x0
 
                             'Ubicar las dimensiones fuera de la pieza
-                            pt2.Y = fw + y0 + 0.5 * fDimGap
+                            pt2.Y = fw + 0.5 * fDimGap
 
                             pline1 = New Line(pt1, pt2)
                             dimX = New LinearDim(pln, pline1.StartPoint, pline1.EndPoint, pline1.MidPoint, fLinearScale)
@@ -821,12 +821,12 @@ Partial Friend Class DraftingViewportLayout
                         pt1.X = pt1.X + fOriginX + nOffsetX + x0
 
                         'Ubicar la dimension general debajo de la cota del link
-                        pt1.Y = fw + y0 + fDimGap
+                        pt1.Y = fw + fDimGap
 
                         pt2.X = pt2.X + fOriginX + nOffsetX + x0
 
                         'Ubicar la dimension general debajo de la cota del link
-                        pt2.Y = fw + y0 + fDimGap
+                        pt2.Y = fw + fDimGap
 
                         pline1 = New Line(pt1, pt2)
                         dimX = New LinearDim(pln, pline1.StartPoint, pline1.EndPoint, pline1.MidPoint, fLinearScale)
