@@ -375,7 +375,7 @@ ERR_:
                             End If
                         End If
 
-                        lPos = InStr(lPos + 1, sText, " = ")
+                        lPos = InStr(sText, " = ")
                     End While
                     If Len(sTemp) > 0 Then
                         Clipboard.Clear()
@@ -407,7 +407,7 @@ ERR_:
 
         If TextBox1.Visible Then
             TextBox1.SelectedText = sText
-            TextBox1.SelectionStart = 0
+            TextBox1.SelectionStart = TextBox1.SelectionStart - Len(sText)
             TextBox1.SelectionLength = Len(sText)
             TextBox1.Focus()
         End If
