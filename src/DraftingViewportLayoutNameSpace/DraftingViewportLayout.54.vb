@@ -52,6 +52,7 @@ Partial Friend Class DraftingViewportLayout
 
         myN = FreeFile()
         FileOpen(myN, sFile, OpenMode.Input)
+        Try
         While (Not EOF(myN))
             sLine = LineInput(myN)
             ' The trailing space lets "G1" match "G1 " at the end of a line. It also ends the last
@@ -63,7 +64,7 @@ Partial Friend Class DraftingViewportLayout
                     sLine = LineInput(myN)
                     ' The line after M30 is read raw, without upper-casing or padding. For a line
                     ' of n characters, characters 2 to n−1 are parsed.
-                    Buff = Val(Mid(sLine, 2, Len(sLine) - 2))
+                    Buff = Val(Mid(sLine, 2, Max(0, Len(sLine) - 2)))
                     sngCenterX = 0
                     sngCenterY = 0
 
@@ -160,13 +161,15 @@ Partial Friend Class DraftingViewportLayout
                         Next
                         Invalidate()
                         Entities.Regen()
+                    Else
+                        Call ClearAllSelection()
                     End If
                 End If
                 ' The next line gives D, the diameter of the circle drawn at each X. If the file
                 ' ends first, D stays 0.
                 If Not EOF(myN) Then
                     sLine = LineInput(myN)
-                    D = Val(Mid(sLine, 2, Len(sLine) - 2))
+                    D = Val(Mid(sLine, 2, Max(0, Len(sLine) - 2)))
                 End If
             End If
 
@@ -181,6 +184,10 @@ Partial Friend Class DraftingViewportLayout
             If bCode Then
                 ' k counts every move line, whether or not it holds X or A.
                 k = k + 1
+                ReDim Preserve MyDX(k)
+                ReDim Preserve MyDA(k)
+                MyDX(k) = MyDX(k - 1)
+                MyDA(k) = MyDA(k - 1)
                 i = InStr(sLine, "X")
                 If i <> 0 Then
                     j = InStr(i + 1, sLine, "A")
@@ -206,6 +213,10 @@ Partial Friend Class DraftingViewportLayout
 
             End If
         End While
+        Catch
+            FileClose(myN)
+            Throw
+        End Try
         FileClose(myN)
 
         Dim Cr1 As devDept.Eyeshot.Entities.Circle = Nothing
