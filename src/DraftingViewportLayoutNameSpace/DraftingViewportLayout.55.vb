@@ -309,7 +309,7 @@ Partial Friend Class DraftingViewportLayout
                                     ' If KERF fails, the outline is measured without offset.
                                     ' VerticesXCentered still holds those same points, so the
                                     ' border below matches it.
-                                    MyPnts3D = MyPnts2D
+                                    MyPnts3D = New List(Of Point3D)(MyPnts2D)
                                 End If
                                 oMath.VerticesBorder(VerticesXCentered, VerticesYCentered, MyBorderMinX, MyBorderMinY, MyBorderMaxX, MyBorderMaxY)
                                 MyBorderMinX -= MyCenterX
@@ -332,9 +332,9 @@ Partial Friend Class DraftingViewportLayout
                                     Dim MyStep As Double = AngleStep
                                     For MyAngle As Double = 0 To 360 Step MyStep
                                         ' Each ray runs from the origin at 180 degrees plus the
-                                        ' current angle. Its length equals the X extent of the
-                                        ' outline's bounding box.
-                                        oMath.PolarPoint(0, 0, Math.Abs(MyBorderMaxX - MyBorderMinX), MyMaxAngle + MyAngle, PolarX, PolarY)
+                                        ' current angle. Its length is the sum of the X and Y
+                                        ' extents of the outline's bounding box.
+                                        oMath.PolarPoint(0, 0, Math.Abs(MyBorderMaxX - MyBorderMinX) + Math.Abs(MyBorderMaxY - MyBorderMinY), MyMaxAngle + MyAngle, PolarX, PolarY)
                                         oMath.LineEquation(0, 0, PolarX, PolarY, A1, B1, C1)
                                         MyDIst = 0
                                         For iVert As Integer = 1 To MyCheckPath.Vertices.Count
@@ -349,7 +349,7 @@ Partial Friend Class DraftingViewportLayout
                                             ' ray's line; opposite signs mean the edge crosses it.
                                             p1 = A1 * LinePnt1.X + B1 * LinePnt1.Y + C1
                                             p2 = A1 * LinePnt2.X + B1 * LinePnt2.Y + C1
-                                            If oMath.FnZero(p1) = 1 Then
+                                            If oMath.FnZero(p1) = 1 AndAlso LinePnt1.X * PolarX + LinePnt1.Y * PolarY > 0 Then
                                                 PX1 = LinePnt1.X
                                                 PY1 = LinePnt1.Y
                                                 oMath.Distance(0, 0, PX1, PY1, MyDIst)
@@ -359,7 +359,7 @@ Partial Friend Class DraftingViewportLayout
                                                 ' The first qualifying edge in vertex order ends the
                                                 ' search, so MyDIst is the distance to that point.
                                                 Exit For
-                                            ElseIf oMath.FnZero(p2) = 1 Then
+                                            ElseIf oMath.FnZero(p2) = 1 AndAlso LinePnt2.X * PolarX + LinePnt2.Y * PolarY > 0 Then
                                                 PX1 = LinePnt2.X
                                                 PY1 = LinePnt2.Y
                                                 oMath.Distance(0, 0, PX1, PY1, MyDIst)
@@ -405,6 +405,7 @@ Partial Friend Class DraftingViewportLayout
                                         If MyAngle = 0 Then
                                             MyMaxY = MyDIst
                                             MyMinY = XtoAAxisDistance - MyDIst
+                                            MyApproachY = MyXPos
                                         End If
                                         ' Angle 360 points the same way as 0, so it writes no
                                         ' move; the closing move after the loop returns to
@@ -549,7 +550,12 @@ Partial Friend Class DraftingViewportLayout
         CreateGCode = True
         Exit Function
 ErrL:
-        Resume Next
+        sError = Err.Description
+        If GCodeFileNumber <> 0 Then
+            FileClose(GCodeFileNumber)
+            GCodeFileNumber = 0
+        End If
+        CreateGCode = False
     End Function
 
     ''' <summary>

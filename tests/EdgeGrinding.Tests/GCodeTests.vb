@@ -114,13 +114,13 @@ Public Class GCodeTests
 
             Dim lines() As String = File.ReadAllLines(sNc)
             ' At A 0 the ray meets the left side (200 from the centre), at A 90 the bottom (150);
-            ' each round closes at the first X, then the next round starts at the same A; the
+            ' each round closes at its own first X, then the next round starts at the same A; the
             ' program ends with the return to X0 A0.
             Assert.Equal({602 - 283, 0}, XsAt(lines, 0))
             Assert.Equal({602 - 233}, XsAt(lines, 90))
             Assert.Equal({602 - 283, 602 - 278}, XsAt(lines, 360))
             Assert.Equal({602 - 228}, XsAt(lines, 450))
-            Assert.Equal({602 - 283, 602 - 275}, XsAt(lines, 720))
+            Assert.Equal({602 - 278, 602 - 275}, XsAt(lines, 720))
             Assert.Equal({602 - 225}, XsAt(lines, 810))
             Assert.Equal(3 * 360 + 2, lines.Count(Function(l) l.StartsWith("G01")))
         Finally
