@@ -104,7 +104,7 @@ Namespace DraftingViewportLayoutNameSpace
 
             ' Wait = True blocks here until the tool exits, so the output file is complete before
             ' it is read.
-            Shell(exe & " " & command, AppWinStyle.MinimizedFocus, True)
+            Shell("""" & exe & """ " & command, AppWinStyle.MinimizedFocus, True)
 
             KERF = False
 
@@ -222,7 +222,7 @@ Namespace DraftingViewportLayoutNameSpace
             Dim r As New Random
             Dim sb As New System.Text.StringBuilder()
             For i As Integer = 1 To 8
-                Dim idx As Integer = r.Next(0, 35)
+                Dim idx As Integer = r.Next(0, allowableChars.Length)
                 sb.Append(allowableChars.Substring(idx, 1))
             Next
             Return sb.ToString()
