@@ -218,6 +218,7 @@ Partial Friend Class DraftingViewportLayout
                     For i = 1 To nSnapMode
                         ObjectSnap = oSnap(i)
                         Snaps = Nothing
+                        snapList.Clear()
                         Select Case ObjectSnap
                             Case objectSnapType.EndPoint
                                 ' Every vertex counts as an endpoint, interior corners included.
@@ -289,12 +290,16 @@ Partial Friend Class DraftingViewportLayout
                                 End If
                             Case objectSnapType.Nearest
                                 Dim oLn As devDept.Eyeshot.Entities.Line = Nothing
+                                Dim dNearest As Double = Double.MaxValue
                                 ScreenToPlane(mouseLoc, mPlane, oPt3D)
                                 For x = 1 To oPline.Vertices.Count() - 1
                                     oLn = New devDept.Eyeshot.Entities.Line(oPline.Vertices(x - 1), oPline.Vertices(x))
                                     Dim nSnapLine() As SnapPoint = FindPerpendiculars(oPt3D, oLn, objectSnapType.Nearest)
                                     If Not nSnapLine Is Nothing Then
                                         If nSnapLine.Length <> 0 Then
+                                            dDistance = New Point3D(nSnapLine(0).X, nSnapLine(0).Y, nSnapLine(0).Z).DistanceTo(oPt3D)
+                                            If Not CommandSplit And dDistance >= dNearest Then Continue For
+                                            dNearest = dDistance
                                             Snaps = nSnapLine
 
                                             ' Split data for a Nearest hit is recorded only when
@@ -863,7 +868,7 @@ Partial Friend Class DraftingViewportLayout
                                                                                 Snaps = New SnapPoint() {New SnapPoint(mVertex, objectSnapType.EndPoint)}
 
                                                                             Case objectSnapType.Mid
-                                                                                If y = inLp(nHole).Vertices.Count() - 1 Then
+                                                                                If y = inLp(nHole).Vertices.Count() Then
                                                                                     oLn = New devDept.Eyeshot.Entities.Line(inLp(nHole).Vertices(y - 1), inLp(nHole).Vertices(0))
                                                                                 Else
                                                                                     oLn = New devDept.Eyeshot.Entities.Line(inLp(nHole).Vertices(y - 1), inLp(nHole).Vertices(y))
@@ -987,6 +992,7 @@ dSkipSnap:
                 For i = 1 To nSnapMode
                     ObjectSnap = oSnap(i)
                     Snaps = Nothing
+                    lineEnds.Clear()
                     Select Case ObjectSnap
                         Case objectSnapType.EndPoint
                             For Each oPt3D In lPath.Vertices
@@ -1012,12 +1018,16 @@ dSkipSnap:
                             Snaps = lineEnds.ToArray
                         Case objectSnapType.Nearest
                             Dim oLn As devDept.Eyeshot.Entities.Line = Nothing
+                            Dim dNearest As Double = Double.MaxValue
                             ScreenToPlane(mouseLoc, mPlane, oPt3D)
                             For x = 1 To lPath.Vertices.Count() - 1
                                 oLn = New devDept.Eyeshot.Entities.Line(lPath.Vertices(x - 1), lPath.Vertices(x))
                                 Dim nSnapLine() As SnapPoint = FindPerpendiculars(oPt3D, oLn, objectSnapType.Nearest)
                                 If Not nSnapLine Is Nothing Then
                                     If nSnapLine.Length <> 0 Then
+                                        dDistance = New Point3D(nSnapLine(0).X, nSnapLine(0).Y, nSnapLine(0).Z).DistanceTo(oPt3D)
+                                        If Not CommandSplit And dDistance >= dNearest Then Continue For
+                                        dNearest = dDistance
                                         Snaps = nSnapLine
 
                                         ' Split data from a hidden outline is recorded only when
