@@ -43,9 +43,8 @@ Partial Friend Class DraftingViewportLayout
 
         If Me.IsDrawing2DON() Then
 
-            ' mouseLocation still holds the value from the previous call at this point. It is
-            ' updated to e.Location further down.
-            MyBase.ScreenToPlane(mouseLocation, mPlane, pt2Data)
+            ' The raw cursor position of this event is used for the drawing text hit test.
+            MyBase.ScreenToPlane(currentLocation, mPlane, pt2Data)
 
 
             iDrawingPage = ModExtraData.GetDrawingPage(pt2Data.X, pt2Data.Y)
@@ -230,7 +229,7 @@ Partial Friend Class DraftingViewportLayout
                 Else
                     If FaceV IsNot Nothing Then
                         If FaceV.Count > 1 Then
-                            Dim fv2 As List(Of Point3D()) = FaceV
+                            Dim fv2 As New List(Of Point3D())(FaceV)
                             FaceV.Clear()
                             FindClosestFace(mouseLocation, True, True)
                             DrawFaceVOverlay(mouseLocation, FaceV, SelectionColor)
