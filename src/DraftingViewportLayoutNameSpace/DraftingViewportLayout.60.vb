@@ -228,7 +228,7 @@ PROC_ERR:
 						' otherwise could generate the perpendicular not on the curve but on
 						' the whole circle therefore it's wrong
 
-						If Not (CenterP.X = SecondPoint.X) And Not (CenterP.Y = SecondPoint.Y) And Not (Angle = MyRadiusX) And Not (Angle = MyRadiusY) Then
+						If Not (CenterP.X = SecondPoint.X And CenterP.Y = SecondPoint.Y) And Not (Angle = MyRadiusX) And Not (Angle = MyRadiusY) Then
 
 							' Both shapes are passed with rotation 0, so each is taken as
 							' axis-aligned in the working plane.
@@ -303,7 +303,7 @@ PROC_ERR:
 						Dim CirclIntX() As Double = Nothing
 						Dim CirclIntY() As Double = Nothing
 
-						If Not (CenterP.X = SecondPoint.X) And Not (CenterP.Y = SecondPoint.Y) And Not (Angle = MyRadiusX) And Not (Angle2 = MyRadiusY) Then
+						If Not (CenterP.X = SecondPoint.X And CenterP.Y = SecondPoint.Y) And Not (Angle = MyRadiusX) And Not (Angle2 = MyRadiusY) Then
 
 							Dim nl As Long = oGeometry.EllipseToEllipseIntersection(CenterP.X, CenterP.Y, Angle, Angle2, 0, _
 																	 SecondPoint.X, SecondPoint.Y, MyRadiusX, MyRadiusY, 0, CirclIntX, CirclIntY)
@@ -312,6 +312,31 @@ PROC_ERR:
 								Temp = New Point3D(CirclIntX(k), CirclIntY(k), 0)
 
 								ElemPoints = {New SnapPoint(GetRealPlanePoint(Temp), objectSnapType.Intersection)}
+
+								If IsCloserToModelVertex(ElemPoints, ChosenHotPoint) Then
+
+									ReDim Points(ic)
+
+									Points(ic) = New SnapPoint(GetRealPlanePoint(Temp), objectSnapType.Intersection)
+
+									If CommandSplit = True And SplitTestOnce = False Then
+
+										SplitSecondEntity = Entities(resEntities(item))
+										SplitPoint = GetRealPlanePoint(Temp)
+
+										oMath.GetEllipseVertices(CenterP.X, CenterP.Y, Angle, Angle2, nVert, ArcVertX, ArcVertY, ArcVertZ)
+
+										ReDim SplitLineSeg(UboundDblX(ArcVertX) - 1)
+										ReDim SplitLineColor(UboundDblX(ArcVertX) - 1)
+
+										For i As Integer = 1 To UboundDblX(ArcVertX) - 2
+											SplitLineSeg(i - 1) = LineToSegment(GetRealPlanePoint(New Point3D(ArcVertX(i), ArcVertY(i), ArcVertZ(i))), GetRealPlanePoint(New Point3D(ArcVertX(i + 1), ArcVertY(i + 1), ArcVertZ(i + 1))))
+											SplitLineColor(i - 1) = SplitColor
+										Next i
+										SplitTestOnce = True
+										GoTo PROC_SPLIT
+									End If
+								End If
 							Next
 
 						End If
@@ -333,7 +358,7 @@ PROC_ERR:
 						Dim CirclIntX() As Double = Nothing
 						Dim CirclIntY() As Double = Nothing
 
-						If Not (CenterP.X = SecondPoint.X) And Not (CenterP.Y = SecondPoint.Y) And Not (Angle = MyRadiusX) And Not (Angle = MyRadiusY) Then
+						If Not (CenterP.X = SecondPoint.X And CenterP.Y = SecondPoint.Y) And Not (Angle = MyRadiusX) And Not (Angle = MyRadiusY) Then
 
 							Dim nl As Long = oGeometry.EllipseToEllipseIntersection(CenterP.X, CenterP.Y, Angle, Angle, 0, _
 																	 SecondPoint.X, SecondPoint.Y, MyRadiusX, MyRadiusY, 0, CirclIntX, CirclIntY)
