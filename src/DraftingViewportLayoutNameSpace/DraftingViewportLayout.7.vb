@@ -376,9 +376,9 @@ errHandler:
     Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
         Dim bSelectOnlyFace As Boolean = True
 
-        ' Any failing statement is skipped silently, so the base handler and the pan reset below
-        ' always run.
-        On Error Resume Next
+        ' Any failing statement is reported and then skipped, so the base handler and the pan reset
+        ' below always run.
+        On Error GoTo errHandler
 
         ' The trim highlight is removed on every release while trimming.
         If bSelectOnlyFace = True And CommandTrim = True Then
@@ -509,6 +509,10 @@ L0:
         'reset
         Pan.MouseButton = New MouseButton(MouseButtons.Middle, modifierKeys.Control)
 
+        Exit Sub
+errHandler:     ShowErrorMessage(Err.Description, "Sub OnMouseUp", "DraftingViewportLayout.vb")
+
+        Resume Next
     End Sub
 
 End Class
