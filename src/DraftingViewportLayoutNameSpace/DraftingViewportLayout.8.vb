@@ -524,8 +524,8 @@ Namespace DraftingViewportLayoutNameSpace
 
                             End If
                         ElseIf bClosed = False Then
-                            If MyPoints2.Count > 1 Then
-                                OpenPathDrawOverlay(MyPoints2)
+                            If MyPoints.Count > 1 Then
+                                OpenPathDrawOverlay(MyPoints)
                             End If
 
                         End If
