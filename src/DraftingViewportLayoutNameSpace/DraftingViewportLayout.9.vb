@@ -187,7 +187,7 @@ PROC_ERR:
                 MyPoint3 = MyVertices(0)
             End If
 
-            Dim oArc As Arc = New Arc(mPlane, MyPoint3, MyPoint1, MyPoint2)
+            Dim oArc As Arc = New Arc(mPlane, GetRealPlanePoint(MyPoint3), GetRealPlanePoint(MyPoint1), GetRealPlanePoint(MyPoint2))
             oArc.Regen(0.01)
 
 
@@ -648,7 +648,11 @@ PROC_ERR:
             End If
         Else
             ' Without a taper, the profile is extruded straight along vect.
-            shape(0) = SolidExtrudeClose(pPoints2D, Nothing, vect)
+            If OptionBothSides Then
+                shape(0) = SolidExtrudeClose(Section1, Nothing, vect)
+            Else
+                shape(0) = SolidExtrudeClose(pPoints2D, Nothing, vect)
+            End If
         End If
 
     End Sub
