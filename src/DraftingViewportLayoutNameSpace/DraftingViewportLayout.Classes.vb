@@ -27,6 +27,7 @@ Partial Friend Class DraftingViewportLayout : Inherits ViewportLayout
         Dim TempX, TempY, TempZ As Double
         Dim TempP As Point3D
         Dim TempTran As New Transformation
+        Dim TempOrg As Point3D = GetRealPlanePoint(New Point3D(0.0, 0.0, 0.0))
         ' A count of 0 is treated as 1, which means no copies along that axis. A negative count
         ' makes the loops below run zero times, so nothing is copied.
         If ArrayX = 0 Then ArrayX = 1
@@ -184,12 +185,12 @@ Partial Friend Class DraftingViewportLayout : Inherits ViewportLayout
                             Else
                                 Dim CloneP As Curve = CType(e, Curve).Clone
 
-                                ' The offset vector goes through the same plane mapping as a point
-                                ' before it becomes the translation. The single TempTran is reset
-                                ' by each Translation call.
+                                ' The offset vector is mapped through the plane and the mapped
+                                ' plane origin is subtracted before it becomes the translation.
+                                ' The single TempTran is reset by each Translation call.
                                 TempX = DirX * a * (i1 - 1) : TempY = DirY * b * (j1 - 1) : TempZ = 0.0
                                 TempP = GetRealPlanePoint(New Point3D(TempX, TempY, TempZ))
-                                TempTran.Translation(TempP.X, TempP.Y, TempP.Z)
+                                TempTran.Translation(TempP.X - TempOrg.X, TempP.Y - TempOrg.Y, TempP.Z - TempOrg.Z)
                                 CloneP.TransformBy(TempTran)
 
                                 Entities.Add(CloneP, entLayer, tempColor)
@@ -207,7 +208,7 @@ Partial Friend Class DraftingViewportLayout : Inherits ViewportLayout
 
                                 TempX = DirX * a * (i1 - 1) : TempY = DirY * b * (j1 - 1) : TempZ = 0.0
                                 TempP = GetRealPlanePoint(New Point3D(TempX, TempY, TempZ))
-                                TempTran.Translation(TempP.X, TempP.Y, TempP.Z)
+                                TempTran.Translation(TempP.X - TempOrg.X, TempP.Y - TempOrg.Y, TempP.Z - TempOrg.Z)
                                 CloneP.TransformBy(TempTran)
 
                                 Entities.Add(CloneP, entLayer, tempColor)
@@ -225,7 +226,7 @@ Partial Friend Class DraftingViewportLayout : Inherits ViewportLayout
 
                                 TempX = DirX * a * (i1 - 1) : TempY = DirY * b * (j1 - 1) : TempZ = 0.0
                                 TempP = GetRealPlanePoint(New Point3D(TempX, TempY, TempZ))
-                                TempTran.Translation(TempP.X, TempP.Y, TempP.Z)
+                                TempTran.Translation(TempP.X - TempOrg.X, TempP.Y - TempOrg.Y, TempP.Z - TempOrg.Z)
                                 CloneP.TransformBy(TempTran)
 
                                 Entities.Add(CloneP, entLayer, tempColor)
@@ -242,7 +243,7 @@ Partial Friend Class DraftingViewportLayout : Inherits ViewportLayout
 
                                 TempX = DirX * a * (i1 - 1) : TempY = DirY * b * (j1 - 1) : TempZ = 0.0
                                 TempP = GetRealPlanePoint(New Point3D(TempX, TempY, TempZ))
-                                TempTran.Translation(TempP.X, TempP.Y, TempP.Z)
+                                TempTran.Translation(TempP.X - TempOrg.X, TempP.Y - TempOrg.Y, TempP.Z - TempOrg.Z)
                                 CloneP.TransformBy(TempTran)
 
                                 Entities.Add(CloneP, entLayer, tempColor)
@@ -260,7 +261,7 @@ Partial Friend Class DraftingViewportLayout : Inherits ViewportLayout
 
                                 TempX = DirX * a * (i1 - 1) : TempY = DirY * b * (j1 - 1) : TempZ = 0.0
                                 TempP = GetRealPlanePoint(New Point3D(TempX, TempY, TempZ))
-                                TempTran.Translation(TempP.X, TempP.Y, TempP.Z)
+                                TempTran.Translation(TempP.X - TempOrg.X, TempP.Y - TempOrg.Y, TempP.Z - TempOrg.Z)
                                 CloneP.TransformBy(TempTran)
 
                                 Entities.Add(CloneP, entLayer, tempColor)
@@ -278,7 +279,7 @@ Partial Friend Class DraftingViewportLayout : Inherits ViewportLayout
 
                                 TempX = DirX * a * (i1 - 1) : TempY = DirY * b * (j1 - 1) : TempZ = 0.0
                                 TempP = GetRealPlanePoint(New Point3D(TempX, TempY, TempZ))
-                                TempTran.Translation(TempP.X, TempP.Y, TempP.Z)
+                                TempTran.Translation(TempP.X - TempOrg.X, TempP.Y - TempOrg.Y, TempP.Z - TempOrg.Z)
                                 CloneP.TransformBy(TempTran)
 
                                 Entities.Add(CloneP, entLayer, tempColor)
