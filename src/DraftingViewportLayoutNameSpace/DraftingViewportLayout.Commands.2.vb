@@ -122,8 +122,8 @@ Namespace DraftingViewportLayoutNameSpace
 					Next i
 					' allintersections is replaced for each entity that reaches an assignment, so
 					' the result holds only those points, not an accumulation.
-					allintersections = allpointsx.ToArray
-					If CommandSplit And Not bLine Then
+					If allpointsx.Count > 0 Then allintersections = allpointsx.ToArray
+					If CommandSplit And Not bLine And allpointsx.Count > 0 Then
 						If IsCloserToModelVertex(allintersections, oSnapPoint) Then
 							SplitSecondEntity = oEntity
 							SplitPoint = GetRealPlanePoint(oPoint)
@@ -299,14 +299,14 @@ Namespace DraftingViewportLayoutNameSpace
 							allpointsx.Add(New SnapPoint(GetRealPlanePoint(oPoint), objectSnapType.Intersection))
 						End If
 					Next i
-					allintersections = allpointsx.ToArray
+					If allpointsx.Count > 0 Then allintersections = allpointsx.ToArray
 
-					If CommandSplit And Not bLine Then
+					If CommandSplit And Not bLine And allpointsx.Count > 0 Then
 						If IsCloserToModelVertex(allintersections, oSnapPoint) Then
 							SplitSecondEntity = oEntity
 							SplitPoint = GetRealPlanePoint(oPoint)
-							ReDim SplitLineSeg(tmpCurve.Vertices.Count - 1)
-							ReDim SplitLineColor(tmpCurve.Vertices.Count - 1)
+							ReDim SplitLineSeg(tmpCurve.Vertices.Count - 2)
+							ReDim SplitLineColor(tmpCurve.Vertices.Count - 2)
 
 							For i = 1 To tmpCurve.Vertices.Count - 1
 								Dim tmpLine2 As New Line(tmpCurve.Vertices(i - 1), tmpCurve.Vertices(i))
