@@ -264,6 +264,7 @@ ERH:
             Dim MyFound As Boolean
             Dim MyCount As Integer = 0
             Dim cloneSolid As Solid
+            Dim newSurfs As New List(Of Surface)
 
             For Each ent As Entity In Me.Entities
                 Dim layer As String = GetLayerName(ent)
@@ -300,7 +301,7 @@ ERH:
                                     ' Undo is pushed just before the first added face, so a run
                                     ' that converts nothing leaves the undo stack untouched.
                                     If MyCount = 1 Then PushUndo()
-                                    Me.Entities.Add(tmpsurf, m_CurrentLayer, m_CurrentSolidColor)
+                                    newSurfs.Add(tmpsurf)
                                 End If
 
                             Next I
@@ -320,6 +321,9 @@ ERH:
             Next
 
             If MyCount <> 0 Then
+                For Each s As Surface In newSurfs
+                    Me.Entities.Add(s, m_CurrentLayer, m_CurrentSolidColor)
+                Next
                 DeleteSelectedEntities()
                 Entities.Regen()
                 Invalidate()
@@ -389,10 +393,16 @@ ERH:
                                         End If
                                         Dim MyPath As New LinearPath(MyPoints2)
                                         Dim tmpSurf As Surface = SurfaceCreatePlanar(MyPath)
-                                        tmpSurf.LineWeight = m_CurrentLineWeight
-                                        tmpSurf.LineWeightMethod = colorMethodType.byLayer
-                                        Entities.Add(tmpSurf, m_CurrentLayer, m_CurrentSolidColor)
-                                        bIsChanged = True
+                                        If Not tmpSurf Is Nothing Then
+                                            tmpSurf.LineWeight = m_CurrentLineWeight
+                                            tmpSurf.LineWeightMethod = colorMethodType.byLayer
+                                            Entities.Add(tmpSurf, m_CurrentLayer, m_CurrentSolidColor)
+                                            bIsChanged = True
+                                        Else
+                                            For J = 1 To UBound(MyItem)
+                                                Entities(MyItem(J)).Selected = False
+                                            Next J
+                                        End If
                                     Else
                                         If MyPoints2(0).X <> MyPoints2(MyPoints2.Count - 1).X Or
                                              MyPoints2(0).Y <> MyPoints2(MyPoints2.Count - 1).Y Or
