@@ -141,6 +141,7 @@ procError:
                     EdgeLine = EdgeLines(i).Clone()
                     DoChamfer3D(xQ, yQ)
                 Next
+                mPlane = orgPPlane
             End If
             Invalidate()
 
@@ -417,19 +418,21 @@ procError:
                 Entities.Add(J2Line)
 
                 Dim jj As Integer
+                Dim jBase As Integer
 
                 DoChamferTwoEntities(ChamferDist)
                 'take the new lines of the current layer back into the contour
-                For jj = Entities.Count - 3 To Entities.Count - 1
+                jBase = Entities.Count - 3
+                For jj = Entities.Count - 1 To jBase Step -1
                     Dim MyEnt As Entity = Entities(jj)
                     If TypeOf MyEnt Is Line And GetLayerName(MyEnt) = m_CurrentLayer Then
-                        If jj = Entities.Count - 3 Then
+                        If jj = jBase Then
                             ContLines(J1 - 1) = MyEnt
-                        ElseIf jj = Entities.Count - 1 Then
+                            Entities.Remove(MyEnt)
+                        ElseIf jj = jBase + 2 Then
                             ContLines(J2) = MyEnt
-
+                            Entities.Remove(MyEnt)
                         End If
-                        Entities.Remove(MyEnt)
                     End If
                 Next
             Next
