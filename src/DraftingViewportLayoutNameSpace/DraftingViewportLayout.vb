@@ -291,40 +291,41 @@ err_:
         If points.Count < 2 Then Exit Sub
         ' This runs before planeVector is built because the order of the two picks sets the
         ' plane's X direction and, through it, which side of the line counts as positive.
-        If points(1).X < points(0).X OrElse points(1).Y < points(0).Y Then Swap(points(0), points(1))
+        Dim p0 As Point3D = points(0), p1 As Point3D = points(1)
+        If p1.X < p0.X OrElse p1.Y < p0.Y Then Swap(p0, p1)
         'Plane to draw the dimension on.
-        Dim planeVector As New Vector3D(points(0), points(1))
+        Dim planeVector As New Vector3D(p0, p1)
         Dim upVector As Vector3D = Vector3D.Cross(Vector3D.AxisZ, planeVector)
 
-        drawingPlane = New Plane(points(0), planeVector, upVector)
+        drawingPlane = New Plane(p0, planeVector, upVector)
 
-        Dim v0 As New Vector2D(points(0), points(1))
-        Dim v1 As New Vector2D(points(0), current)
+        Dim v0 As New Vector2D(p0, p1)
+        Dim v1 As New Vector2D(p0, current)
         ' sign is +1 or -1 for the side of the picked line the cursor is on, and 0 when the cursor
         ' lies on that line, which collapses every offset below to zero.
         Dim sign As Double = Math.Sign(Vector2D.SignedAngleBetween(v0, v1))
 
-        Dim s As New Segment2D(points(0), points(1))
+        Dim s As New Segment2D(p0, p1)
         ' d is measured from the cursor to the picked segment, so the dimension line is drawn at
         ' the cursor's distance from it.
         Dim d As Double = current.DistanceTo(s)
 
         ' Both extension points move by the same vector, so their distance equals the distance
         ' between the picks: (0,0) and (3,4) give "L 5.000".
-        extPt1 = points(0) + sign * drawingPlane.AxisY * (d + dimTextHeight / 2)
-        extPt2 = points(1) + sign * drawingPlane.AxisY * (d + dimTextHeight / 2)
+        extPt1 = p0 + sign * drawingPlane.AxisY * (d + dimTextHeight / 2)
+        extPt2 = p1 + sign * drawingPlane.AxisY * (d + dimTextHeight / 2)
 
-        Dim pt1 As Point3D = points(0) + sign * drawingPlane.AxisY * d
-        Dim pt2 As Point3D = points(1) + sign * drawingPlane.AxisY * d
+        Dim pt1 As Point3D = p0 + sign * drawingPlane.AxisY * d
+        Dim pt2 As Point3D = p1 + sign * drawingPlane.AxisY * d
 
         'Extension Lines
         gl.Begin(PrimitiveType.Lines)
-        DrawGL(WorldToScreen(points(0)))
+        DrawGL(WorldToScreen(p0))
         DrawGL(WorldToScreen(extPt1))
         gl.[End]()
 
         gl.Begin(PrimitiveType.Lines)
-        DrawGL(WorldToScreen(points(1)))
+        DrawGL(WorldToScreen(p1))
         DrawGL(WorldToScreen(extPt2))
         gl.[End]()
 
