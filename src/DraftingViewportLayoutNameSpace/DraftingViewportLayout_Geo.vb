@@ -346,9 +346,13 @@ Repeat_Delete_Dup_vShapeEntity:
                 'Áßº¹ ShapeµéÀÇ Entity Áß¿¡¼­ ¿ø·¡ ¼±ÅÃµÇ¾ú´ø Entity°¡ ¸¹À¸¸é À­± ½Å±Ô·Î »ý¼ºµÈ ¼±ÅÃµÈ и 
                 'Áßº¹µÈ ¼±ÅÃÇÑ°Í ¸ÕÀú Áö¿ì¸é ¿ø·¡ ¼±ÅÃÇÑ °ÍÀÌ ÃÑµµ¸é ¼±ÅÃÇÏÁö ¾ÊÀº°Í¸¸ ³²°Ô µÇ´Ù.
                 PushUndo()
+                Dim RemoveList As New List(Of Entities.Entity)
                 For i = 1 To UBound(ArrayIndex)
-                    Entities.Item(ArrayIndex(i)).Selected = False
-                    Entities.Remove(Entities.Item(ArrayIndex(i)))
+                    If Not RemoveList.Contains(Entities.Item(ArrayIndex(i))) Then RemoveList.Add(Entities.Item(ArrayIndex(i)))
+                Next
+                For Each RemoveEnt As Entities.Entity In RemoveList
+                    RemoveEnt.Selected = False
+                    Entities.Remove(RemoveEnt)
                 Next
                 PushLast()
                 bIsChanged = True
