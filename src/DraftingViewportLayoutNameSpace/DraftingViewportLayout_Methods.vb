@@ -89,6 +89,7 @@ Friend Partial Class DraftingViewportLayout
             End If
         Next j
         If i = 2 Then
+            Err.Clear()
             If TypeOf CheckEntitiesTypes(1) Is Line And TypeOf CheckEntitiesTypes(2) Is Line Then
                 AuxBoolean = False
                 PLine1 = CType(CheckEntitiesTypes(1), Line)
@@ -165,12 +166,12 @@ Friend Partial Class DraftingViewportLayout
                         Arc = New devDept.Eyeshot.Entities.Arc(GetRealPlanePoint(New Point3D(XA(4), YA(4), ZA(4))), GetRealPlanePoint(New Point3D(XA(3), YA(3), ZA(3))), GetRealPlanePoint(New Point3D(XA(2), YA(2), ZA(2))))
                         Arc.Regen(0.01)
                         If Not Arc Is Nothing Then AddAndRefresh(Arc, m_CurrentLayer, m_CurrentColor)
-                        PolyLine = New Line(New Point3D(XA(3), YA(3), 0), New Point3D(XA(5), YA(5), ZA(5)))
+                        PolyLine = New Line(New Point3D(XA(3), YA(3), ZA(3)), New Point3D(XA(5), YA(5), ZA(5)))
                         AddAndRefresh(GetRealPlaneLine(PolyLine), m_CurrentLayer, m_CurrentColor)
                     End If
                     ' New pieces are added first, while the originals are still the selection, and
                     ' then the selection is deleted.
-                    DeleteSelectedEntities()
+                    If Err.Number = 0 Then DeleteSelectedEntities()
                     Me.Invalidate()
                 End If
             Else
@@ -257,6 +258,7 @@ Friend Partial Class DraftingViewportLayout
                             If Not Arc Is Nothing Then
                                 Arc.Regen(0.01)
                                 AddAndRefresh(Arc, m_CurrentLayer, m_CurrentColor)
+                                If SamePoint3D(PointInt, Points(0)) Then Swap(Points(0), Points(1))
                                 ' Tira o arco original
                                 If oMath.PointsAtSameSide(Center2.X, Center2.Y, GetWorkingPlanePoint(Arc2.MidPoint).X, GetWorkingPlanePoint(Arc2.MidPoint).Y, Points(0).X, Points(0).Y, _
                                                           Points(1).X, Points(1).Y) Then
@@ -291,7 +293,7 @@ Friend Partial Class DraftingViewportLayout
                                         If Not Arc Is Nothing Then AddAndRefresh(Arc, m_CurrentLayer, m_CurrentColor)
                                     End If
                                 End If
-                                DeleteSelectedEntities()
+                                If Err.Number = 0 Then DeleteSelectedEntities()
                                 Me.Invalidate()
                             End If
                         End If
@@ -404,7 +406,7 @@ Friend Partial Class DraftingViewportLayout
                                         Arc = New devDept.Eyeshot.Entities.Arc(GetRealPlanePoint(Center2), GetRealPlanePoint(Point3), GetRealPlanePoint(Points3(1)))
                                         Arc.Regen(0.01)
                                         If Not Arc Is Nothing Then AddAndRefresh(Arc, m_CurrentLayer, m_CurrentColor)
-                                        DeleteSelectedEntities()
+                                        If Err.Number = 0 Then DeleteSelectedEntities()
                                         Me.Invalidate()
                                     End If ' If Not Arc Is Nothing Then
                                 Else
@@ -419,7 +421,7 @@ Friend Partial Class DraftingViewportLayout
                                         Arc = New devDept.Eyeshot.Entities.Arc(GetRealPlanePoint(Center2), GetRealPlanePoint(Points3(1)), GetRealPlanePoint(Point3))
                                         Arc.Regen(0.01)
                                         If Not Arc Is Nothing Then AddAndRefresh(Arc, m_CurrentLayer, m_CurrentColor)
-                                        DeleteSelectedEntities()
+                                        If Err.Number = 0 Then DeleteSelectedEntities()
                                         Me.Invalidate()
                                     End If ' If Not Arc Is Nothing Then
                                 End If ' If AuxBoolean Then
