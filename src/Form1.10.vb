@@ -384,6 +384,8 @@ ErrHandler:
                         ' A freshly imported STEP model counts as unmodified, so closing straight
                         ' away does not ask to save it.
                         viewportLayout1.bIsChanged = False
+                        g_CurrentFileName = ""
+                        Me.Text = sAppName
                         viewportLayout1.WaitBusy(30000)
                         viewportLayout1.ClearAll()
                         ' Zoom fit
