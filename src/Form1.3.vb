@@ -317,6 +317,9 @@ ErrorHandler:
         ' other details
         nextY += 2 * (marginFromBorder + verticalOffset)
         str = "Lorem ipsum dolor sit amet, consectetur adipisicing elit, sed do eiusmod tempor incididunt ut labore et dolore magna aliqua. Ut enim ad minim veniam, quis nostrud exercitation ullamco laboris nisi ut aliquip ex ea commodo consequat. Duis aute irure dolor in reprehenderit in voluptate velit esse cillum dolore eu fugiat nulla pariatur. Excepteur sint occaecat cupidatat non proident, sunt in culpa qui officia deserunt mollit anim id est laborum."
+        fnt.Dispose()
+        subtitleFont.Dispose()
+        helpFont.Dispose()
 
         Exit Sub
 
@@ -357,6 +360,7 @@ ErrorHandler:
         ' The scaled image is centred in the frame by splitting the leftover width and height
         ' equally on both sides.
         e.Graphics.DrawImage(firstImage, CInt(firstRect.Left + (firstRect.Width - firstScaledSize.Width) / 2), CInt(firstRect.Top + (firstRect.Height - firstScaledSize.Height) / 2), firstScaledSize.Width, firstScaledSize.Height)
+        firstImage.Dispose()
         nextY += 200
 
         Dim viewport As Viewport = viewportLayout1.Viewports(0)
@@ -415,6 +419,7 @@ ErrorHandler:
         ' Draw border
         Dim pen As Pen = New Pen(Color.Gray, 1)
         graphics.DrawRectangle(pen, sq)
+        pen.Dispose()
 
         Exit Sub
 
