@@ -500,11 +500,11 @@ errHandler:
 
     Private Sub p_3d_drafting_box()
         Dim frmResult As New FormBox
-        ' On Error Resume Next comes after New FormBox, so a failure while creating the dialog
-        ' goes to the caller. Any later failure, in CreateBox, PushUndo or Entities.Add, shows no
-        ' message, and every remaining statement still runs. The other solid subs below follow the
-        ' same layout.
-        On Error Resume Next
+        ' On Error GoTo comes after New FormBox, so a failure while creating the dialog
+        ' goes to the caller. A later failure, in CreateBox, PushUndo or Entities.Add, shows a
+        ' message and skips the remaining steps. The other solid subs below use On Error Resume
+        ' Next, so their failures show no message.
+        On Error GoTo errHandler
         frmResult.ShowDialog(Me)
         ' Nothing is added when the dialog closes without OK.
         If frmResult.Frm_OK = True Then
@@ -519,6 +519,11 @@ errHandler:
             viewportLayout1.Entities.Add(m_Entity, m_CurrentLayer, m_CurrentSolidColor)
             viewportLayout1.bIsChanged = True
         End If
+        frmResult.Dispose()
+        Exit Sub
+errHandler:
+        ShowErrorMessage(Err.Description, "Sub p_3d_drafting_box", "Form1.vb")
+        frmResult.Dispose()
     End Sub
 
     Private Sub p_3d_drafting_cone()
@@ -540,6 +545,7 @@ errHandler:
             viewportLayout1.Entities.Add(m_Entity, m_CurrentLayer, m_CurrentSolidColor)
             viewportLayout1.bIsChanged = True
         End If
+        frmResult.Dispose()
     End Sub
 
     Private Sub p_3d_drafting_torus()
@@ -560,6 +566,7 @@ errHandler:
             viewportLayout1.Entities.Add(m_Entity, m_CurrentLayer, m_CurrentSolidColor)
             viewportLayout1.bIsChanged = True
         End If
+        frmResult.Dispose()
     End Sub
 
     ' 3D - spring
@@ -591,6 +598,7 @@ errHandler:
             viewportLayout1.Entities.Add(m_Entity, m_CurrentLayer, m_CurrentSolidColor)
             viewportLayout1.bIsChanged = True
         End If
+        frmResult.Dispose()
     End Sub
 
     Private Sub p_3d_drafting_spread()
@@ -632,6 +640,7 @@ errHandler:
             viewportLayout1.Entities.Add(m_Entity, m_CurrentLayer, m_CurrentSolidColor)
             viewportLayout1.bIsChanged = True
         End If
+        frmResult.Dispose()
     End Sub
 
     Private Sub p_3d_drafting_arrow()
@@ -651,6 +660,7 @@ errHandler:
             viewportLayout1.Entities.Add(m_Entity, m_CurrentLayer, m_CurrentSolidColor)
             viewportLayout1.bIsChanged = True
         End If
+        frmResult.Dispose()
     End Sub
 
     Private Sub p_3d_drafting_cylinder()
@@ -670,6 +680,7 @@ errHandler:
             viewportLayout1.Entities.Add(m_Entity, m_CurrentLayer, m_CurrentSolidColor)
             viewportLayout1.bIsChanged = True
         End If
+        frmResult.Dispose()
     End Sub
 
 #End Region
