@@ -487,7 +487,7 @@ Err_Handler:
     Private Function view_plane_by_face() As Boolean
 
         On Error GoTo Err_Handler
-        Dim oFrm As New FormPlane
+        Dim oFrm As FormPlane
 
         If viewportLayout1.Entities.Count = 0 Then Return False
 
@@ -505,6 +505,7 @@ Err_Handler:
         Dim W As Double
 
 
+        oFrm = New FormPlane
         oFrm.ShowDialog(Me)
         ' Selection is disabled and the plane values are taken only when the dialog returns OK.
         If oFrm.Frm_OK Then
@@ -514,6 +515,7 @@ Err_Handler:
             z = oFrm.Frm_Param3
             W = oFrm.Frm_Param4
         End If
+        oFrm.Dispose()
 
 
         ' ChangeView and the clearing run only when SetPlaneByFace returns True; otherwise the
