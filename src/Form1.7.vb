@@ -933,9 +933,9 @@ ErrorHandler:
             i1 = 0
             For i = 1 To nToken
                 ' A token is dropped when Val reads it as zero. That covers "0", empty parts and
-                ' non-numeric text. Val stops at a comma, so "0,5" is also dropped. Example:
+                ' non-numeric text. A comma is read as the decimal separator, so "0,5" is kept. Example:
                 ' "5_0_3" keeps 5 and 3 in apprXValues(1) and apprXValues(2).
-                If Val(Trim(token(i))) <> 0 Then
+                If Val(ReplaceComma(Trim(token(i)))) <> 0 Then
                     i1 = i1 + 1
                     apprXValues(i1) = Val(ReplaceComma(Trim(token(i))))
                 End If
