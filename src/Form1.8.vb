@@ -34,14 +34,14 @@ Partial Public Class Form1
             Dim modWriter As New MODWriter(ModGeneral.g_CurrentFileName)
             modWriter.SaveViewport(viewportLayout1, False)
 
-            viewportLayout1.bIsChanged = False
+            If Not modWriter.SaveFailed Then viewportLayout1.bIsChanged = False
 
             viewportLayout1.PopTransparent()
 
             viewportLayout1.AddQuadPlane()
             viewportLayout1.DrawUCSAxes()
 
-            Me.Text = sAppName & " - " & ModGeneral.g_CurrentFileName
+            If Not modWriter.SaveFailed Then Me.Text = sAppName & " - " & ModGeneral.g_CurrentFileName
         Else
             ' An empty file name means the model was never saved, so the user is asked for a path
             ' instead.

@@ -24,6 +24,7 @@ Public Class MODWriter
     ''' </summary>
     Private lVersion As Long = 2
     Private fileName As String
+    Public SaveFailed As Boolean
 
     Public Sub New(ByVal fileName As String)
         Me.fileName = fileName
@@ -187,6 +188,7 @@ ErrorHandler:
         Exit Sub
 
 ErrorHandler:
+        SaveFailed = True
         ShowErrorMessage(Err.Description, "Sub SaveViewport", "MODWriter.vb")
         Resume Next
 

@@ -63,8 +63,13 @@ Public Class FileJobTests
         Try
             OpenDxf(frm, WriteSample("mod.dxf"))
             Dim sMod As String = Path.Combine(sAppDataDir, "part.MOD")
-            g_CurrentFileName = sMod
+            ' A save that cannot write the file leaves the drawing marked as changed.
+            g_CurrentFileName = Path.Combine(sAppDataDir, "missing", "part.MOD")
             frm.viewportLayout1.bIsChanged = True
+            CallPrivate(frm, "DoKeyDown", CInt(Keys.S), False, True)
+            Assert.True(frm.viewportLayout1.bIsChanged)
+
+            g_CurrentFileName = sMod
             CallPrivate(frm, "DoKeyDown", CInt(Keys.S), False, True)
             Assert.True(File.Exists(sMod))
             Assert.False(frm.viewportLayout1.bIsChanged)
