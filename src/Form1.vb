@@ -447,6 +447,11 @@ ErrorHandler:
             ' itself.
             Exit Sub
 
+        ElseIf KeyAscii = Keys.F8 Then
+
+            ' Character code 119 is a typed letter here, not the F8 key, so the text box keeps it.
+            Exit Sub
+
         Else
 
             DoKeyDown(KeyAscii, viewportLayout1.AltKeyPressed, viewportLayout1.ControlKeyPressed)
