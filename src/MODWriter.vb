@@ -1309,8 +1309,8 @@ ErrorHandler:
     End Sub
 
     ''' <summary>
-    ''' Stores the solid as a converted Mesh record with id 14. Nothing is written if the conversion
-    ''' returns no mesh.
+    ''' Stores the solid as a converted Mesh record with id 14. An empty id 0 record is written if
+    ''' the conversion returns no mesh.
     ''' </summary>
     Private Sub WriteForSolid3D(ByVal entity As Entity)
 
@@ -1328,6 +1328,9 @@ ErrorHandler:
             entityMesh.ColorMethod = entity.ColorMethod
             entityMesh.Color = entity.Color
             WriteForMesh(entityMesh)
+        Else
+            lId = 0
+            FilePut(iFr, lId)
         End If
 
         Exit Sub
