@@ -108,7 +108,7 @@ End Sub
 Sub LoadExtraData(ByVal iFr As Integer)
 
     If iFr = 0 Then Exit Sub
-    ' Any error jumps to L15, which only deletes the temp file. Sheets added before the error stay
+    ' Any error jumps to L15, which only closes and deletes the temp file. Sheets added before the error stay
     ' loaded, and pcr_projection and pcr_sheetsize keep their old values.
     On Error GoTo L15
     If EOF(iFr) Then Exit Sub
@@ -187,6 +187,8 @@ Sub LoadExtraData(ByVal iFr As Integer)
     pcr_sheetsize = Val(xRoleList(LI).ChildNodes.Item(1).InnerText.Trim)
 
 L15:
+    If oFileStream IsNot Nothing Then oFileStream.Close()
+    If iTempFr <> 0 Then FileClose(iTempFr)
     Call DeleteFile(sTempFile)
 
 End Sub
@@ -353,7 +355,7 @@ Public Sub GetDrawingTextsPos(ByVal sheetsize As Integer, ByVal x0 As Double, By
     If sheetsize = 1 Then
         'A4 HORIZONTAL
         REV_REV_1_P1 = New Point3D(x0 + 5.31, y0 + 7.5, 0)
-        REV_REV_1_P2 = New Point3D(x0 + 6.58, y0 + 7.8, 0)
+        REV_REV_1_P2 = New Point3D(x0 + 5.6, y0 + 7.8, 0)
         REV_DESCRIPTION_1_P1 = New Point3D(x0 + 5.8, y0 + 7.5, 0)
         REV_DESCRIPTION_1_P2 = New Point3D(x0 + 8.7, y0 + 7.8, 0)
         REV_DATE_1_P1 = New Point3D(x0 + 8.8, y0 + 7.5, 0)
