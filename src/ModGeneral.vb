@@ -326,7 +326,7 @@ Err_Renamed:
             ii = 1
             Do While ii <> 0
 
-                ii = InStr(CSng(current), sTmp, sDel)
+                ii = InStr(current, sTmp, sDel)
                 If ii <> 0 Then
                     GetToken = GetToken + 1
                     If GetToken > lMax Then
