@@ -122,6 +122,10 @@ Module StartupModule
         On Error Resume Next
 
         frmMain = New Form1()
+        If frmMain Is Nothing Then
+            MsgBox(Err.Description, MsgBoxStyle.Critical, g_ProductName)
+            Exit Sub
+        End If
 
         Application.Run(frmMain)
     End Sub
