@@ -166,11 +166,13 @@ err_:
 
         Dim xTexture As XElement
         Dim stream = New MemoryStream()
-        material.TextureImage.Save(stream, ImageFormat.Png)
-        xTexture = New XElement("Texture", _
-                                New XElement("Length", stream.Length), _
-                                New XElement("Bytes", Convert.ToBase64String(stream.GetBuffer())))
-        xMaterial.Add(xTexture)
+        If material.TextureImage Is Nothing = False Then
+            material.TextureImage.Save(stream, ImageFormat.Png)
+            xTexture = New XElement("Texture", _
+                                    New XElement("Length", stream.Length), _
+                                    New XElement("Bytes", Convert.ToBase64String(stream.GetBuffer())))
+            xMaterial.Add(xTexture)
+        End If
 
         ' The environment image is optional and written only when set, with the same Length and
         ' Bytes layout as Texture.
