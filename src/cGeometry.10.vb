@@ -239,6 +239,8 @@ ByRef Count As Int16, ByRef SidePt As CadPoint, ByRef sPoints() As CadPoint, ByR
         ' otherwise. With the tangent at 30, a SidePt at 100 gives -70, so +1. A SidePt at 150
         ' gives -120, so -1.
         DeltaAngle = CurrAngle - PtPtAngle(StartPt, SidePt)
+        If DeltaAngle > 180 Then DeltaAngle -= 360
+        If DeltaAngle < -180 Then DeltaAngle += 360
         TmpAngle = PtPtAngle(MyEllipse.F1, MyEllipse.F2)
         If DeltaAngle >= 0 Then
             Turn = IIf(DeltaAngle > 90, -1, 1)
@@ -264,7 +266,7 @@ ByRef Count As Int16, ByRef SidePt As CadPoint, ByRef sPoints() As CadPoint, ByR
             sPoints(i).Layer.Color = ColorTranslator.ToOle(Color.Blue)
             sPoints(i).Layer.Width = 3
             ReDim Preserve sAngles(i)
-            sAngles(i) = EllipseAngle(t, MyEllipse)
+            sAngles(i) = EllipseAngle(EllipsePtAngle(MyEllipse, sPoints(i)), MyEllipse)
             ' The next step starts from the point just placed, so Dist is measured point to point
             ' along the curve.
             t = EllipsePtAngle(MyEllipse, sPoints(i))
@@ -289,6 +291,8 @@ ByRef SidePt As CadPoint, ByRef sPoints() As CadPoint, ByRef sAngles() As Double
         TmpLine = cAngLine(90 + ArcPtAngle(MyArc, StartPt), StartPt, 1, False)
         CurrAngle = cAngle(TmpLine)
         DeltaAngle = CurrAngle - PtPtAngle(StartPt, SidePt)
+        If DeltaAngle > 180 Then DeltaAngle -= 360
+        If DeltaAngle < -180 Then DeltaAngle += 360
         If DeltaAngle >= 0 Then
             Turn = IIf(DeltaAngle > 90, -1, 1)
         Else
@@ -329,6 +333,8 @@ ByRef Count As Int16, ByRef SidePt As CadPoint, ByRef sPoints() As CadPoint, ByR
         LineAngle = cAngle(MyLine)
         CurrAngle = LineAngle
         DeltaAngle = CurrAngle - PtPtAngle(StartPt, SidePt)
+        If DeltaAngle > 180 Then DeltaAngle -= 360
+        If DeltaAngle < -180 Then DeltaAngle += 360
         If DeltaAngle >= 0 Then
             Turn = IIf(DeltaAngle > 90, -1, 1)
         Else
