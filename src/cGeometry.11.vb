@@ -44,6 +44,8 @@ Partial Class cGeometry
         ' walks toward higher vertices, otherwise toward vertex 0. For LineRef 30 and a side angle
         ' of 10, OfsRef is 20 and Offset is 1.
         OfsRef = LineRef - PtPtAngle(StartPt, SidePt)
+        If OfsRef > 180 Then OfsRef -= 360
+        If OfsRef < -180 Then OfsRef += 360
         If OfsRef >= 0 Then
             Offset = IIf(OfsRef >= 90, -1, 1)
         Else
@@ -113,7 +115,7 @@ Partial Class cGeometry
             Next j
             '*************************************************
             RefPt = MyPoly.Vertex(j)
-            If RevOffset <> 0 And CountPts <= Count - 1 Then
+            If RevOffset >= 0 And CountPts <= Count - 1 Then
                 ReDim Preserve sPoints(CountPts)
                 sPoints(CountPts).Layer.Color = ColorTranslator.ToOle(Drawing.Color.Blue)
                 sPoints(CountPts).Layer.Width = 3
@@ -141,7 +143,8 @@ Partial Class cGeometry
             Next j
         Else
             'Verso antiorario------
-            Do While LineLen + Dist < PtLen(StartPt, MyPoly.Vertex(i)) And CountPts <= Count - 1
+            LineRef = PtPtAngle(MyPoly.Vertex(i), MyPoly.Vertex(i - 1))
+            Do While LineLen + Dist < PtLen(StartPt, MyPoly.Vertex(i - 1)) And CountPts <= Count - 1
                 ReDim Preserve sPoints(CountPts)
                 sPoints(CountPts).Layer.Color = ColorTranslator.ToOle(Drawing.Color.Blue)
                 sPoints(CountPts).Layer.Width = 3
@@ -153,10 +156,10 @@ Partial Class cGeometry
                 sAngles(CountPts) = LineRef
                 CountPts += 1
             Loop
-            RevOffset = Dist - PtLen(RefPt, MyPoly.Vertex(i))
-            ' Mirror of the forward walk, going from vertex i back toward vertex 0 along segments
+            RevOffset = Dist - PtLen(RefPt, MyPoly.Vertex(i - 1))
+            ' Mirror of the forward walk, going from vertex i - 1 back toward vertex 0 along segments
             ' j to j - 1.
-            For j = i To 1 Step -1
+            For j = i - 1 To 1 Step -1
                 LineRef = PtPtAngle(MyPoly.Vertex(j), MyPoly.Vertex(j - 1))
                 If RevOffset < PtLen(MyPoly.Vertex(j), MyPoly.Vertex(j - 1)) And CountPts <= Count - 1 Then
                     RefPt = MyPoly.Vertex(j)
@@ -191,7 +194,7 @@ Partial Class cGeometry
             '*************************************************
             RefPt = MyPoly.Vertex(0)
             '*************************************************
-            If RevOffset > 0 And CountPts <= Count - 1 Then
+            If RevOffset >= 0 And CountPts <= Count - 1 Then
                 ReDim Preserve sPoints(CountPts)
                 sPoints(CountPts).Layer.Color = ColorTranslator.ToOle(Drawing.Color.Blue)
                 sPoints(CountPts).Layer.Width = 3
