@@ -60,7 +60,7 @@ Partial Class cGeometry
         For I = 0 To UBound(iPoints)
             ' A single point beyond the radius throws away the whole result, including any valid
             ' second point.
-            If PtLen(iPoints(I), MyArc.Center) > A Then
+            If PtLen(iPoints(I), MyArc.Center) - A > 0.0005 Then
                 iPoints = Nothing
                 Return -1
             End If
@@ -267,6 +267,7 @@ Err_Renamed:
         Dim X, Y, X2, Y2 As Double
         Dim Index As Short
         Dim trArc As New CadArc
+        Dim ArcAngle1, ArcAngle2 As Double
 
         MyAngle1 = MyEllipse.Angle1
         MyAngle2 = MyEllipse.Angle2
@@ -287,11 +288,14 @@ Err_Renamed:
         trArc = RotateArc(MyArc, EllipseCenter(MyEllipse), -elRotation)
         trArc = MoveArc(trArc, -cy, -ca)
         R = trArc.Radius
+        ArcAngle1 = MyArc.Angle1
+        ArcAngle2 = MyArc.Angle2
+        If ArcAngle2 < ArcAngle1 Then ArcAngle2 += 360
 
         'Get intersection for x
         X = ((MyRadiusX * Math.Sqrt(Math.Abs(R ^ 2 - (MyRadiusY) ^ 2))) / Math.Sqrt(Math.Abs(MyRadiusX ^ 2 - MyRadiusY ^ 2)))
-        ' Y is always the positive root, so only points on the +Y side of the ellipse frame are
-        ' found.
+        ' Y is the positive root; the mirrored points on the -Y side of the ellipse frame are
+        ' added below.
         Y = Math.Sqrt(Math.Abs(R ^ 2 - (X ^ 2)))
 
         'rotate and translate back point
@@ -307,6 +311,13 @@ Err_Renamed:
             Dim tmpangle As Double = EllipseAngle(PtPtAngle(EllipseCenter(MyEllipse), trPoint), MyEllipse)
             If (InsideAngles(tmpangle, MyAngle1, MyAngle2) = False) Then
                 iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Red)
+            End If
+            If InsideAngles(PtPtAngle(MyArc.Center, trPoint), ArcAngle1, ArcAngle2) = False Then
+                If iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Blue) Then
+                    iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Yellow)
+                Else
+                    iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Lime)
+                End If
             End If
             Index += 1
         Else
@@ -329,7 +340,36 @@ Err_Renamed:
             If (InsideAngles(tmpangle, MyAngle1, MyAngle2) = False) Then
                 iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Red)
             End If
+            If InsideAngles(PtPtAngle(MyArc.Center, trPoint), ArcAngle1, ArcAngle2) = False Then
+                If iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Blue) Then
+                    iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Yellow)
+                Else
+                    iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Lime)
+                End If
+            End If
             Index += 1
+        End If
+        'Mirror points on the -Y side
+        If Y <> 0 Then
+            For Each mX As Double In If(X <> X2, New Double() {X, X2}, New Double() {X})
+                trPoint.X = RotX(mX, -Y, elRotation) + cy
+                trPoint.Y = RotY(mX, -Y, elRotation) + ca
+                ReDim Preserve iPoints(Index)
+                iPoints(Index) = trPoint
+                'Is the point inside angles?
+                Dim mAngle As Double = EllipseAngle(PtPtAngle(EllipseCenter(MyEllipse), trPoint), MyEllipse)
+                If (InsideAngles(mAngle, MyAngle1, MyAngle2) = False) Then
+                    iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Red)
+                End If
+                If InsideAngles(PtPtAngle(MyArc.Center, trPoint), ArcAngle1, ArcAngle2) = False Then
+                    If iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Blue) Then
+                        iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Yellow)
+                    Else
+                        iPoints(Index).Layer.Color = ColorTranslator.ToOle(Color.Lime)
+                    End If
+                End If
+                Index += 1
+            Next
         End If
         Return Index - 1
 Err_Renamed:
