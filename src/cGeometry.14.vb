@@ -135,7 +135,7 @@ Partial Class cGeometry
       End If
     Next
 
-    MyGeo(GNum).Faces.Initialize()
+    If MyGeo(GNum).Faces IsNot Nothing Then MyGeo(GNum).Faces.Initialize()
 
     UB = UBound(MyGeo(GNum).Faces)
     For i = 0 To UB
@@ -187,10 +187,13 @@ ErrorHandel:
     Dim i As Short
     Dim GeoName As String = ""
     Dim FVar As Short
+    Dim Opening As Boolean
 
     FVar = FreeFile()
     ClearGeo(MyGeo)
+    Opening = True
     FileOpen(FVar, FName, OpenMode.Input)
+    Opening = False
     Do While Not EOF(FVar)
       ' A tag not listed below is ignored. Its fields are then read as tags one by one.
       Input(FVar, ErrMsg)
@@ -333,9 +336,9 @@ ErrorHandel:
     FileClose(FVar)
     Exit Sub
 ErrorHandel:
-    ' Any other error also sets Size to 0 and reading resumes, so a bad field does not stop the
-    ' load.
-    If Err.Number = 53 Then Exit Sub
+    ' Any other error after the file opens also sets Size to 0 and reading resumes, so a bad
+    ' field does not stop the load.
+    If Err.Number = 53 Or Opening Then Exit Sub
     Size = 0
     Resume Next
   End Sub
