@@ -427,6 +427,7 @@ ErrHandler:
         ' end the larger one, e.g. 300 to 30 becomes 300 to 390.
         If Angle2 < Angle1 Then Angle2 = Angle2 + 360
         z = ArcPtAngle(MyArc, MyPoint)
+        If MyArc.Angle2 < MyArc.Angle1 And z < Angle1 Then z = z + 360
         ' Inside unless a test below rules it out; a point exactly at Angle1 counts as inside.
         PtInArc = True
         If z < Angle1 Then
