@@ -196,11 +196,17 @@ MyErrorHandler:
         Next j
 
         FileClose(FileNum)
+        Exit Sub
 
 ' An element array that cannot be bounded fails at its Pc = UBound(...) line. Setting Pc to -1 and
 ' resuming at the next statement makes that section's For loop run zero times, so the remaining
 ' sections are still written.
 MyErrorHandler:
+        If Err.Number <> 9 Then
+            ShowErrorMessage(Err.Description, "Sub SaveGeo", "cGeometry.vb")
+            FileClose(FileNum)
+            Exit Sub
+        End If
         Pc = -1
         Resume Next
     End Sub
