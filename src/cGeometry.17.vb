@@ -604,7 +604,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         If Width = 0 Then Width = MyLine.Layer.Width
-        If Color = -1 Then Color = MyLine.Layer.Color
+        If Color = -1 Then Color = ColorTranslator.FromOle(MyLine.Layer.Color).ToArgb()
         ' Y is negated on every point because the picture box's Y axis grows downward. This keeps
         ' the drawing upright.
         PictureBox_DrawLine(Canvas, System.Drawing.Color.FromArgb(Color), MyLine.Layer.style, Width, MyLine.P1.X, -MyLine.P1.Y, MyLine.P2.X, -MyLine.P2.Y)
@@ -626,7 +626,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         If Width = 0 Then Width = MyFace.Layer.Width
-        If Color = -1 Then Color = MyFace.Layer.Color
+        If Color = -1 Then Color = ColorTranslator.FromOle(MyFace.Layer.Color).ToArgb()
         PictureBox_DrawLine(Canvas, System.Drawing.Color.FromArgb(Color), MyFace.Layer.style, Width, MyFace.Vertex(0).X, -MyFace.Vertex(0).Y, MyFace.Vertex(1).X, -MyFace.Vertex(1).Y)
         PictureBox_DrawLine(Canvas, System.Drawing.Color.FromArgb(Color), MyFace.Layer.style, Width, MyFace.Vertex(1).X, -MyFace.Vertex(1).Y, MyFace.Vertex(2).X, -MyFace.Vertex(2).Y)
         ' The third edge returns to Vertex(0) to close the triangle.
@@ -654,7 +654,7 @@ ErrorHandler:
         If Color = -1 Then Color = MyPolyLine.Layer.Color
         PictureBox_PSet(Canvas, System.Drawing.Color.FromArgb(Color), MyPolyLine.Vertex(0).X, -MyPolyLine.Vertex(0).Y)
         For i = 1 To UBound(MyPolyLine.Vertex)
-            PictureBox_DrawLine(Canvas, System.Drawing.Color.FromArgb(Color), MyPolyLine.Layer.style, Width, 0, 0, MyPolyLine.Vertex(i).X, -MyPolyLine.Vertex(i).Y)
+            PictureBox_DrawLine(Canvas, System.Drawing.Color.FromArgb(Color), MyPolyLine.Layer.style, Width, MyPolyLine.Vertex(i - 1).X, -MyPolyLine.Vertex(i - 1).Y, MyPolyLine.Vertex(i).X, -MyPolyLine.Vertex(i).Y)
         Next i
 
         Exit Sub
