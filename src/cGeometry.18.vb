@@ -76,10 +76,9 @@ L2:
 
         Call SplinePoints(MySPline, points)
 
-        Canvas.Location = New System.Drawing.Point(CInt(points(0).X), CInt(-points(0).Y))
 
         For i = 1 To UBound(points)
-            modUpgradeFunctions.PictureBox_DrawLine(Canvas, System.Drawing.Color.FromArgb(Color), MySPline.Layer.style, Width, 0, 0, points(i).X, -points(i).Y)
+            modUpgradeFunctions.PictureBox_DrawLine(Canvas, System.Drawing.Color.FromArgb(Color), MySPline.Layer.style, Width, points(i - 1).X, -points(i - 1).Y, points(i).X, -points(i).Y)
         Next i
 
         'L0-----------------------------------------------------------------------------------------------
