@@ -30,6 +30,13 @@ Partial Friend Class cGeometry
         For ii = 0 To UBound(MyGeo)
             TmpGeo(ii) = MyGeo(ii)
         Next ii
+        TmpGeo(GNum).Points = CopyGeoArray(MyGeo(GNum).Points)
+        TmpGeo(GNum).Lines = CopyGeoArray(MyGeo(GNum).Lines)
+        TmpGeo(GNum).Arcs = CopyGeoArray(MyGeo(GNum).Arcs)
+        TmpGeo(GNum).Ellipses = CopyGeoArray(MyGeo(GNum).Ellipses)
+        TmpGeo(GNum).Splines = CopyGeoArray(MyGeo(GNum).Splines)
+        TmpGeo(GNum).PolyLines = CopyGeoArray(MyGeo(GNum).PolyLines)
+        TmpGeo(GNum).Inserts = CopyGeoArray(MyGeo(GNum).Inserts)
 
         For ii = 0 To UBound(eSel)
             With eSel(ii)
@@ -94,6 +101,11 @@ err_:
         n = -1
         Resume Next
 
+    End Function
+
+    Private Function CopyGeoArray(Of T)(ByVal a() As T) As T()
+        If a Is Nothing Then Return Nothing
+        Return CType(a.Clone(), T())
     End Function
 
 #End Region
@@ -234,9 +246,9 @@ err_:
                 ' SEQEND or ENDSEC instead.
                 If MyDataSet(nSet).Type = "POLYLINE" Then
                     'Special Treatment fpr Polylines
-                    While UCase(sArray(ii)) <> "ENDSEC" And UCase(sArray(ii)) _
-                       <> "SEQEND" And UCase(sArray(ii + 1)) <> "ENDSEC" And _
-                       UCase(sArray(ii + 1)) <> "SEQEND" And (ii + 1) <= UBound(sArray)
+                    While (ii + 1) <= UBound(sArray) AndAlso UCase(sArray(ii)) <> "ENDSEC" AndAlso UCase(sArray(ii)) _
+                       <> "SEQEND" AndAlso UCase(sArray(ii + 1)) <> "ENDSEC" AndAlso _
+                       UCase(sArray(ii + 1)) <> "SEQEND"
                         ReDim Preserve MyDataSet(nSet).Data(nKey)
                         MyDataSet(nSet).Data(nKey).Key = sArray(ii)
                         MyDataSet(nSet).Data(nKey).Value = (sArray(ii + 1))
@@ -249,7 +261,7 @@ err_:
 
                     ' Reads group code/value pairs until code "0" starts the next entity. For
                     ' example "10","5.0","20","3.0","0","LINE" gives two pairs and stops at "0".
-                    While UCase(sArray(ii)) <> "0" And (ii + 1) <= UBound(sArray)
+                    While (ii + 1) <= UBound(sArray) AndAlso UCase(sArray(ii)) <> "0"
                         ReDim Preserve MyDataSet(nSet).Data(nKey)
                         MyDataSet(nSet).Data(nKey).Key = sArray(ii)
                         MyDataSet(nSet).Data(nKey).Value = (sArray(ii + 1))
