@@ -130,10 +130,12 @@ Partial Friend Class cGeometry
                     s = s + 1
                 Loop
                 s = 0
+                i = 0
                 i = UBound(MyGeo.Splines) + 1
                 ReDim Preserve MyGeo.Splines(i)
-                ' Only the group 11 points become spline vertices. The group 10 points and the
-                ' knots are collected but not stored.
+                ' The group 11 points become spline vertices; without them the group 10 points
+                ' are used. The knots are collected but not stored.
+                If eCtr Is Nothing Then eCtr = dCtr
                 For nPc = 0 To UBound(eCtr)
                     ReDim Preserve MyGeo.Splines(i).Vertex(s)
                     MyGeo.Splines(i).Vertex(s) = eCtr(nPc)
@@ -148,8 +150,8 @@ Partial Friend Class cGeometry
                 MyGeo.Text(i).Size = kVal(MyKey.Data, 40)
                 MyGeo.Text(i).Angle = kVal(MyKey.Data, 50)
                 MyGeo.Text(i).Text = kVal(MyKey.Data, 1)
-                ' For MTEXT, the first four characters of group 1 are dropped.
-                If MyKey.Type = "MTEXT" Then MyGeo.Text(i).Text = Right(MyGeo.Text(i).Text, Len(MyGeo.Text(i).Text) - 4)
+                ' For MTEXT, a leading four-character formatting code in group 1 is dropped.
+                If MyKey.Type = "MTEXT" AndAlso MyGeo.Text(i).Text Like "\??;*" Then MyGeo.Text(i).Text = Right(MyGeo.Text(i).Text, Len(MyGeo.Text(i).Text) - 4)
                 MyGeo.Text(i).Length = 1
                 MyGeo.Text(i).Layer = NewLayer
             Case "INSERT"
@@ -173,7 +175,7 @@ Partial Friend Class cGeometry
         Exit Sub
 
 err_renamed:
-        i = 0 'fehler ?
+        'fehler ?
         Resume Next
     End Sub
 
