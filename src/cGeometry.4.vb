@@ -82,9 +82,9 @@ Partial Friend Class cGeometry
                 u = i / N
                 sPoints(j).X = ((A3 * u + A2) * u + A1) * u + A0
                 sPoints(j).Y = ((B3 * u + B2) * u + B1) * u + B0
-                ' j only advances when both X and Y differ from the previous kept point. Otherwise
+                ' j only advances when X or Y differs from the previous kept point. Otherwise
                 ' the next sample reuses the same slot.
-                If j = 0 Then j = j + 1 Else If sPoints(j).X <> sPoints(j - 1).X And sPoints(j).Y <> sPoints(j - 1).Y Then j = j + 1
+                If j = 0 Then j = j + 1 Else If sPoints(j).X <> sPoints(j - 1).X Or sPoints(j).Y <> sPoints(j - 1).Y Then j = j + 1
             Next i
         Next K
         ' The last ReDim may have left an unaccepted sample at the end. Trimming to j - 1 drops
@@ -272,7 +272,7 @@ ErrHandler:
 
         ThisLine = ""
         'Find the starting point
-        Do While ThisLine <> Start
+        Do While ThisLine <> Start And Not EOF(FileNum)
             ThisLine = LineInput(FileNum)
             ' Lines are trimmed and upper-cased, so Start, Finish and EndString only match when
             ' given in upper case.
@@ -286,7 +286,7 @@ ErrHandler:
             End If
         Loop
 
-        Do While ThisLine <> Finish
+        Do While ThisLine <> Finish And Not EOF(FileNum)
             ThisLine = LineInput(FileNum)
             ThisLine = UCase(Trim(ThisLine))
             ' Neither Start nor Finish is stored. A section with no lines still returns one
@@ -299,7 +299,7 @@ ErrHandler:
             End If
         Loop
 
-        GetSection = True
+        GetSection = (ThisLine = Finish)
 
         Exit Function
 
@@ -321,7 +321,7 @@ ErrHandler:
         ThisLine = ""
         ' Case and surrounding spaces are ignored. The file is left positioned on the line after
         ' the match.
-        Do While UCase(Trim(ThisLine)) <> UCase(Command)
+        Do While UCase(Trim(ThisLine)) <> UCase(Command) And Not EOF(FileNum)
             ThisLine = LineInput(FileNum)
         Loop
 
