@@ -203,7 +203,7 @@ ErrorHandler:
         If Width = 0 Then Width = MyArc.Layer.Width
         If Color = -1 Then Color = MyArc.Layer.Color
 
-        Dim drawingColor As System.Drawing.Color = System.Drawing.Color.FromArgb(Color)
+        Dim drawingColor As System.Drawing.Color = System.Drawing.ColorTranslator.FromOle(Color)
 
         ' Angle1 above Angle2 means the arc passes through 0 degrees. It is drawn from Angle1 to
         ' 2π and from 0 to Angle2, and the second piece is skipped when Angle2 is 0. Y is negated
