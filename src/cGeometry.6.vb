@@ -200,7 +200,7 @@ PROC_ERR:
         If Abs(zLine.P2.X - zLine.P1.X) > Abs(zLine.P2.Y - zLine.P1.Y) Then
             Canvas.Size = New Size(CInt(Abs(zLine.P2.X - zLine.P1.X)), CInt(PixelsToTwipsX(Canvas.ClientRectangle.Width) * (PixelsToTwipsY(Canvas.Height) / PixelsToTwipsX(Canvas.Width))))
         Else
-            Canvas.Size = New Size(CInt(Abs(zLine.P2.Y - zLine.P1.Y)), CInt(PixelsToTwipsY(Canvas.ClientRectangle.Height) * PixelsToTwipsX(Canvas.Width) / PixelsToTwipsY(Canvas.Height)))
+            Canvas.Size = New Size(CInt(PixelsToTwipsY(Canvas.ClientRectangle.Height) * PixelsToTwipsX(Canvas.Width) / PixelsToTwipsY(Canvas.Height)), CInt(Abs(zLine.P2.Y - zLine.P1.Y)))
         End If
 
 PROC_EXIT:
@@ -285,6 +285,9 @@ PROC_ERR:
         Dim T As Short, iPt(,) As CadPoint
         Dim MyAng As Double, MyPt As CadPoint, MySLine As CadLine, SelH() As SelSet = Nothing, MyGeo2() As Geometry = Nothing
         Dim STempGeo As CadLine
+
+        dX = TwipsPerPixelX()
+        dY = PixelsToTwipsY(1)
 
         'creates a very thin box within which the object must lie
         TempL1(0).P1.X = SelPoint.X - dX
