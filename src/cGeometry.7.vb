@@ -149,6 +149,16 @@ Partial Friend Class cGeometry
                         End Select
                     Next j
 
+                    If MySel(i).Type = "Spline" Then
+                        If tSel.Type = "Spline" And MySel(i).Index < tSel.Index Then
+                            tSel.Index = tSel.Index - 1
+                        End If
+                        For j = i + 1 To UBound(MySel)
+                            If MySel(j).Type = "Spline" And MySel(i).Index < MySel(j).Index Then
+                                MySel(j).Index = MySel(j).Index - 1
+                            End If
+                        Next j
+                    End If
                     RelimitSelection(MyGeo, MySel(i), EndNum, SelPts(EndPt))
 
                 End If
@@ -169,10 +179,8 @@ Partial Friend Class cGeometry
             End If
         Next i
         Exit Sub
-' Errors are never passed to the caller: ptNum is set to 0 and the statement after the failing one
-' runs.
+' Errors are never passed to the caller: the statement after the failing one runs.
 EarlyExit:
-        ptNum = 0
         Resume Next
 
     End Sub
