@@ -16,8 +16,8 @@ Partial Friend Class cGeometry
     ''' overwritten.
     ''' </summary>
     Private Sub RotateSelection(ByRef MyGeo As cGeometry.Geometry, ByRef MySel() As cGeometry.SelSet, ByRef RotAngle As Double, ByRef Pivot As cGeometry.CadPoint, ByRef Copy As Boolean)
-        On Error GoTo ErrMsg_
         On Error GoTo Err_
+        On Error GoTo ErrMsg_
 
         Dim cSel As Short, ind As Short, indN As Short
 
@@ -88,6 +88,7 @@ Partial Friend Class cGeometry
             ' later steps act on them, not on the originals.
             MySel(cSel).Index = indN
         Next
+        Exit Sub
 
 Err_:
     Console.WriteLine(Err.Description)
@@ -196,9 +197,11 @@ End Sub
         ' This must follow the loop, because it reads the updated types and indices and so moves
         ' the scaled entities, including the copies. False keeps the move from copying again.
         MoveSelection(MyGeo, MySel, Pivot.X - oldP.X, Pivot.Y - oldP.Y, False)
+        Exit Sub
 
 Err_:
     indP = 0
+    If Err.Number <> 9 Then ShowErrorMessage(Err.Description, "Sub ScaleSelection", "cGeometry.vb")
     Resume Next
 End Sub
 
@@ -294,6 +297,6 @@ End Sub
 
 Err_:
     ShowErrorMessage(Err.Description, "Sub GeoSelEndPoints", "cGeometry.vb")
-    Resume Next
+    Exit Sub
     End Sub
 End Class
