@@ -357,14 +357,14 @@ ErrHandler:     ShowErrorMessage(Err.Description, "Sub DrawCadInsert", "cGeometr
         Dim NewGeo() As Geometry
 
         CreateInsertGeo(MyGeo, MyGeo(GNum).Inserts(SelNum), NewGeo)
+        k = UBound(NewGeo(0).Inserts)
+        For i = k To 0 Step -1
+            ' Each nested insert of the placed copy is exploded in turn. Recursion ends when a
+            ' block has no inserts, because the error handler sets k to -1.
+            ExplodeInsert(NewGeo, 0, i)
+        Next
         AddGeo(NewGeo, MyGeo)
         j = FindGeo(MyGeo, MyGeo(GNum).Inserts(SelNum).Name)
-        k = UBound(MyGeo(j).Inserts)
-        For i = 0 To k
-            ' Each nested insert is exploded in turn. Recursion ends when a block has no inserts,
-            ' because the error handler sets k to -1.
-            ExplodeInsert(MyGeo, j, i)
-        Next
         ' Removed last because SelNum still indexes MyGeo(GNum).Inserts in the lines above.
         RemoveGeo(MyGeo(GNum), "Insert", SelNum)
 
