@@ -37,7 +37,7 @@ Partial Class cGeometry
         X3 = ArcA.Center.X + z * ((ArcB.Center.X - (ArcA.Center.X)) / CCDist)
         Y3 = ArcA.Center.Y + z * ((ArcB.Center.Y - (ArcA.Center.Y)) / CCDist)
         ' Tangent
-        If ArcA.Radius = z Then
+        If ArcA.Radius = Abs(z) Then
             ReDim iPoints(0)
             iPoints(0).X = X3 + R1 * (ArcB.Center.Y - (ArcA.Center.Y)) / CCDist
             iPoints(0).Y = Y3 - R1 * (ArcB.Center.X - (ArcA.Center.X)) / CCDist
