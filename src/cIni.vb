@@ -685,7 +685,7 @@ Partial Class cIni
 
       s = Space(8192)
 
-      rc = GetProfileString(m_CurWinSection, 0, "", s, Len(s))
+      rc = GetProfileString(m_CurWinSection, Nothing, "", s, Len(s))
 
       WinGetSectEntries = VB.Left(s, rc + 1)
 
