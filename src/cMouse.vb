@@ -149,7 +149,7 @@ Imports Microsoft.Win32
             ' unchanged.
             n = ShowCursor(-1)
             Call ShowCursor(0)
-            Visible = (n <> 0)
+            Visible = (n > 0)
         End Get
         Set(ByVal Value As Boolean)
             Dim n As Short
