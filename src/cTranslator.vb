@@ -44,6 +44,7 @@ eh:
 
         bytes = System.IO.File.ReadAllBytes(sFile)
         sHtml = System.Text.Encoding.UTF8.GetString(bytes)
+        If sHtml.Length > 0 AndAlso sHtml(0) = ChrW(&HFEFF) Then sHtml = sHtml.Substring(1)
 
         n = GetToken(sHtml, v, Chr(13) & Chr(10))
 
@@ -52,8 +53,8 @@ eh:
             S = RTrim(v(i))
 
             If InStr(S, "=") > 0 Then
-                ' Text after a second "=" on the line is dropped.
-                sT = Split(S, "=")
+                ' Text after a second "=" on the line stays part of the value.
+                sT = Split(S, "=", 2)
                 s_ID = Trim(sT(0))
 
                 sRep = Trim(sT(1))
