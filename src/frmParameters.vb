@@ -59,8 +59,11 @@ Public Class frmParameters
                 oIniFile.AddSection("Parameters").AddKey("ROTATION_STEP").Value = "1"
                 RotationStep = 1
             End If
-            ' Any failure clears the saved approach list, and the grid is emptied below to match.
-            oIniFile.AddSection("Parameters").AddKey("APPROACHING_STEPS").Value = ""
+            ' A missing approach list is written as an empty key; a saved list is kept. The grid is
+            ' emptied below.
+            If Trim(oIniFile.GetKeyValue("Parameters", "APPROACHING_STEPS")) = "" Then
+                oIniFile.AddSection("Parameters").AddKey("APPROACHING_STEPS").Value = ""
+            End If
             oIniFile.Save(sIniFilePath)
             '-----------------------
             'Put the values to the textboxes
