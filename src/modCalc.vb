@@ -319,6 +319,7 @@ Err_Renamed:
 
         numfirst = Val(Mid(num, firstnumberposition, lengthfirst))
         numsecond = Val(Mid(num, secondnumberposition, lengthsecond))
+        If Double.IsInfinity(numfirst) Or Double.IsInfinity(numsecond) Then m_StopCalc = 3
         If m_StopCalc = 3 Then
             d = sMsg4
             ShowCalcError(d) : GoTo Exit_Renamed
@@ -328,9 +329,9 @@ Err_Renamed:
         On Error GoTo Err1
         If c = "^" Then
 
-            ' A negative base with an exponent strictly between 0 and 1, such as (-8)^0.5, is
+            ' A negative base with a non-integer exponent, such as (-8)^0.5, is
             ' rejected before computing.
-            If numfirst < 0 And numsecond < 1 And numsecond > 0 Then
+            If numfirst < 0 And numsecond <> Int(numsecond) Then
                 Dim a1, a2 As String
                 a1 = Str(numfirst) : a2 = Str(numsecond)
                 d = sMsg5
@@ -343,6 +344,7 @@ Err_Renamed:
                 GoTo Exit_Renamed
             End If
             sss = numfirst ^ numsecond
+            If Double.IsInfinity(sss) Or Double.IsNaN(sss) Then m_StopCalc = 3
             If m_StopCalc = 3 Then
                 d = sMsg6 : ShowCalcError(d) : GoTo Exit_Renamed
             End If
@@ -355,6 +357,7 @@ Err_Renamed:
                     d = sMsg7 : ShowCalcError(d) : m_StopCalc = 3 : GoTo Exit_Renamed
                 End If
                 sss = numfirst / numsecond
+                If Double.IsInfinity(sss) Or Double.IsNaN(sss) Then m_StopCalc = 3
                 If m_StopCalc = 3 Then
                     d = sMsg8 : ShowCalcError(d) : GoTo Exit_Renamed
                 End If
@@ -362,12 +365,14 @@ Err_Renamed:
             Else
                 If c = "*" Then
                     sss = numfirst * numsecond
+                    If Double.IsInfinity(sss) Or Double.IsNaN(sss) Then m_StopCalc = 3
                     If m_StopCalc = 3 Then
                         d = sMsg9 : ShowCalcError(d) : GoTo Exit_Renamed
                     End If
                 Else
                     If c = "-" Then
                         sss = numfirst - numsecond
+                        If Double.IsInfinity(sss) Or Double.IsNaN(sss) Then m_StopCalc = 3
                         If m_StopCalc = 3 Then
                             d = sMsg10 : ShowCalcError(d) : GoTo Exit_Renamed
                         End If
@@ -375,6 +380,7 @@ Err_Renamed:
                     Else
                         If c = "+" Then
                             sss = numfirst + numsecond
+                            If Double.IsInfinity(sss) Or Double.IsNaN(sss) Then m_StopCalc = 3
                             If m_StopCalc = 3 Then
                                 d = sMsg11 : ShowCalcError(d) : GoTo Exit_Renamed
                             End If

@@ -6,6 +6,8 @@ Public Class CalculatorTests
         Dim sResult As String = "", sError As String = ""
         Assert.True(modCalc.TextCalculator("10*2+5", sResult, True, sError))
         Assert.Equal(25.0, Val(sResult))
+        ' A result beyond the Double range is refused, not returned as Infinity.
+        Assert.False(modCalc.TextCalculator("10^400", sResult, True, sError))
     End Sub
 
 End Class
