@@ -461,14 +461,16 @@ L0:
         If Path.GetExtension(imageFile).ToUpper = ".ICO" Then
             Dim ico As New Icon(imageFile)
             img = ico.ToBitmap
+            ico.Dispose()
         Else
             Dim imgbytes() As Byte = pGetData(imageFile)
             ' Reading the bytes first means the file is closed again after loading. Copying into a
             ' new Bitmap removes the image's dependence on the MemoryStream, which GDI+ otherwise
             ' needs kept open for the image's whole lifetime. The two True arguments turn on
             ' embedded colour management and image data validation.
-            img = Image.FromStream(New MemoryStream(imgbytes), True, True)
-            img = New Bitmap(img)
+            Dim srcImg As Image = Image.FromStream(New MemoryStream(imgbytes), True, True)
+            img = New Bitmap(srcImg)
+            srcImg.Dispose()
         End If
 
         Exit Sub
