@@ -282,7 +282,7 @@ On Error GoTo LINVALID
 	x2r = x2
 	y2r = y2
 	SwapSingle(x1r, y1r, x2r, y2r)
-	If (x0 >= x1r And x0 <= x2r) And (y0 >= y1r And y0 <= y2r) Then
+	If (x0 >= x1r And x0 <= x2r) And (y0 >= y1r And y0 <= y2r) And (x1r = x2r Or y1r = y2r) Then
 		ok = ok + 1.0d
 		Exit Sub
 	End If
