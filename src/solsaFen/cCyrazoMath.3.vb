@@ -492,10 +492,10 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         ' Plane holds four values of four characters each, starting at character 1.
-        va1 = CVD(Mid(Plane, 1, 4))
-        vb1 = CVD(Mid(Plane, 5, 4))
-        vc1 = CVD(Mid(Plane, 9, 4))
-        vd1 = CVD(Mid(Plane, 13, 4))
+        va1 = System.BitConverter.ToSingle(System.Text.Encoding.Default.GetBytes(Mid(Plane, 1, 4)), 0)
+        vb1 = System.BitConverter.ToSingle(System.Text.Encoding.Default.GetBytes(Mid(Plane, 5, 4)), 0)
+        vc1 = System.BitConverter.ToSingle(System.Text.Encoding.Default.GetBytes(Mid(Plane, 9, 4)), 0)
+        vd1 = System.BitConverter.ToSingle(System.Text.Encoding.Default.GetBytes(Mid(Plane, 13, 4)), 0)
 
         Exit Sub
 
