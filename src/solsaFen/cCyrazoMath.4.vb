@@ -119,10 +119,12 @@ nextend1:
         If retmark = 6 Then GoTo done1
         If okumzo = 1 Then GoTo finish
 ' Shared check for one side of the ray. tomesns tells it where to return: 4 goes to afterRight, 5
-' to afterLeft. It leaves okin = 0 only when the side's count is odd and every stored crossing has
-' y equal to yMin or yMax. When the count is 1 in that case, it goes straight to the False exit.
+' to afterLeft. It leaves okin = 0 when the side's count is even, or when it is odd and every stored
+' crossing has y equal to yMin or yMax. When the count is even, or 1 in that case, it goes straight
+' to the False exit.
 checkTomi:
         okin = 0
+        If tomi Mod 2 = 0 Then GoTo nextend1
         If tomi Then
             If tomi Mod 2 = 1 Then
                 If Omokia(okoum, 1, 2) = yMax Or Omokia(okoum, 1, 2) = yMin Then
@@ -657,14 +659,14 @@ err_:
 
     Private Sub Rcvs(ByRef s As Double, ByRef aa As String, ByRef nn As Double)
         On Error GoTo err_
-        If ((nn + 3) <= Len(aa)) Then
-            s = CVD(Mid$(aa, nn, 4))
+        If ((nn + 7) <= Len(aa)) Then
+            s = CVD(Mid$(aa, nn, 8))
         Else
             s = 0
         End If
-        ' nn advances by 4 even past the end, where s becomes 0, so reads that follow keep their
+        ' nn advances by 8 even past the end, where s becomes 0, so reads that follow keep their
         ' offsets.
-        nn = nn + 4
+        nn = nn + 8
         Exit Sub
 err_:
         ShowErrorMessage(Err.Description, "Sub Rcvs", "cMath.vb")
