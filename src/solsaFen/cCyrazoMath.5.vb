@@ -275,6 +275,7 @@ ErrorHandler:
         If UboundDblX(xV) <> UboundDblX(yV) Then Exit Function
 
         FindVertexMinMaxArr(xV, yV, Minx, Miny, Maxx, Maxy)
+        VerticesBorder = True
 
         Exit Function
 
@@ -718,6 +719,21 @@ ErrorHandler:
             Swap(AngleStart, AngleEnd)
         End If
 
+        ' проверка на оборот через 360 градусов
+        If Angle0 > AngleEnd Or Angle0 < AngleStart Then
+            'swap startx,endx,starty,endy,anglestart,angleend
+            Swap(Startx, Endx)
+            Swap(Starty, Endy)
+            Swap(AngleStart, AngleEnd)
+            AngleEnd = 360 + AngleEnd
+
+            If i1 = 1 Then
+                i1 = 0
+            Else
+                i1 = 1
+            End If
+        End If
+
         ' шаг приращения угла
         If fClosed Then
             ' AngleStep is the number of steps in a full turn at this spacing, and Ak is the angle
@@ -733,21 +749,6 @@ ErrorHandler:
         ' Above 3600 steps per turn, which is under 0.1 degree each, the count is replaced by
         ' twice ArcPoints before Ak is derived.
         Ak = 360 / AngleStep
-
-        ' проверка на оборот через 360 градусов
-        If Angle0 > AngleEnd Or Angle0 < AngleStart Then
-            'swap startx,endx,starty,endy,anglestart,angleend
-            Swap(Startx, Endx)
-            Swap(Starty, Endy)
-            Swap(AngleStart, AngleEnd)
-            AngleEnd = 360 + AngleEnd
-
-            If i1 = 1 Then
-                i1 = 0
-            Else
-                i1 = 1
-            End If
-        End If
 
 
         z1 = zc
@@ -806,7 +807,7 @@ ErrorHandler:
         End If
 
         ' проверка на последнюю точку
-        If xV(iCnt) <> Endx Or yV(iCnt) = Endy Then
+        If xV(iCnt) <> Endx Or yV(iCnt) <> Endy Then
             Inc_iCnt(iCnt, ArcStepsd, xV, yV, zV)
             xV(iCnt) = Endx
             yV(iCnt) = Endy
