@@ -59,17 +59,9 @@ Partial Public Class cCyrazoMath
             Equal4Single(hx1, hy1, hx2, hy2, pmnx, pmny, pmxx, pmxy)
             Equal4Single(c1x, c1y, c2x, c2y, hx1, hy1, hx1, hy2)
             PutHatch(c1x, c1y, c2x, c2y, lHatchCnt, lthink1, xV1, yV1, xV2, yV2)
-            Equal4Single(c1x, c1y, c2x, c2y, hx1, hy1, hx1, hy2)
-            PutHatch(c1x, c1y, c2x, c2y, lHatchCnt, lthink1, xV1, yV1, xV2, yV2)
-            Equal4Single(c1x, c1y, c2x, c2y, hx1, hy2, hx2, hy2)
-            PutHatch(c1x, c1y, c2x, c2y, lHatchCnt, lthink1, xV1, yV1, xV2, yV2)
             Equal4Single(c1x, c1y, c2x, c2y, hx1, hy2, hx2, hy2)
             PutHatch(c1x, c1y, c2x, c2y, lHatchCnt, lthink1, xV1, yV1, xV2, yV2)
             Equal4Single(c1x, c1y, c2x, c2y, hx2, hy2, hx2, hy1)
-            PutHatch(c1x, c1y, c2x, c2y, lHatchCnt, lthink1, xV1, yV1, xV2, yV2)
-            Equal4Single(c1x, c1y, c2x, c2y, hx2, hy2, hx2, hy1)
-            PutHatch(c1x, c1y, c2x, c2y, lHatchCnt, lthink1, xV1, yV1, xV2, yV2)
-            Equal4Single(c1x, c1y, c2x, c2y, hx2, hy1, hx1, hy1)
             PutHatch(c1x, c1y, c2x, c2y, lHatchCnt, lthink1, xV1, yV1, xV2, yV2)
             Equal4Single(c1x, c1y, c2x, c2y, hx2, hy1, hx1, hy1)
             PutHatch(c1x, c1y, c2x, c2y, lHatchCnt, lthink1, xV1, yV1, xV2, yV2)
@@ -91,10 +83,6 @@ Partial Public Class cCyrazoMath
             Dim tx As Double
             Dim ty As Short
             InterSectLines(y1, y2, x1, x2, vx1, vy1, vx2, vy2, tx, zx, ty)
-            If Hbrd > 1 And brdpoi = 0 Then
-                Equal4Single(c1x, c1y, c2x, c2y, vx1, vy1, vx2, vy2)
-                PutHatch(c1x, c1y, c2x, c2y, lHatchCnt, lthink1, xV1, yV1, xV2, yV2)
-            End If
             If Hbrd > 1 And brdpoi = 0 Then
                 Equal4Single(c1x, c1y, c2x, c2y, vx1, vy1, vx2, vy2)
                 PutHatch(c1x, c1y, c2x, c2y, lHatchCnt, lthink1, xV1, yV1, xV2, yV2)
