@@ -144,7 +144,7 @@ err_GetAngleRoundCentrerPoint:
 
             m = UBound(Matrix4x4, 1)
             n = UBound(Matrix4x4, 2)
-            If m <> n And m <> 4 Then
+            If m <> n Or m <> 4 Then
                 Exit Sub
             End If
 
@@ -157,7 +157,7 @@ err_GetAngleRoundCentrerPoint:
                     thetaZ = Math.Atan2(-Matrix4x4(1, 2), Matrix4x4(2, 2))
                     thetaY = Math.Atan2(-Matrix4x4(3, 1), Matrix4x4(3, 3))
                 Else
-                    thetaZ = -Math.Atan2(-Matrix4x4(1, 3), Matrix4x4(1, 1))
+                    thetaZ = -Math.Atan2(Matrix4x4(1, 3), Matrix4x4(1, 1))
                     thetaY = 0.0#
                 End If
             Else
