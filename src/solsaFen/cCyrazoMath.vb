@@ -174,17 +174,17 @@ L0:
 			Ans = -1 : Exit Sub
 		End If
 		If a = 0 Then
-			If Math.Abs(bf / bt - cf / ct) < 0.0001 Then
+			If af = 0 And Math.Abs(bf / bt - cf / ct) < 0.0001 Then
 				Ans = -1 : Exit Sub
 			End If
 		Else
 			If bt = 0 Then
-				If Math.Abs(af / a - cf / ct) < 0.0001 Then
+				If bf = 0 And Math.Abs(af / a - cf / ct) < 0.0001 Then
 					Ans = -1 : Exit Sub
 				End If
 			Else
 				If ct = 0 Then
-					If Math.Abs(af / a - bf / bt) < 0.0001 Then
+					If cf = 0 And Math.Abs(af / a - bf / bt) < 0.0001 Then
 						Ans = -1 : Exit Sub
 					End If
 				Else
