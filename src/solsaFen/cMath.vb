@@ -199,8 +199,8 @@ ErrH:
             While lli <= llCount
                 retVal = HasSamelPoint(x1(lli), y1(lli), x2(lli), y2(lli), x1(llj), y1(llj), x2(llj), y2(llj))
                 If retVal <> 0 Then
-                    ' A line already at llj+1 keeps its direction even when it touches by its
-                    ' second point; only a moved line is flipped.
+                    ' A line that touches by its second point is flipped, whether it is moved or
+                    ' already sits at llj+1.
                     If lli <> llj + 1 Then ' means that lines are not in correct sequence =>move them 
                         If retVal = 1 Then
                             Swap(x1(lli), x1(llj + 1))
@@ -219,6 +219,10 @@ ErrH:
                             Swap(y2(lli), y1(llj + 1))
                             Swap(z2(lli), z1(llj + 1))
                         End If
+                    ElseIf retVal = 2 Then
+                        Swap(x1(lli), x2(lli))
+                        Swap(y1(lli), y2(lli))
+                        Swap(z1(lli), z2(lli))
                     End If
                     llj = llj + 1
                     GoTo Lb1
@@ -246,8 +250,8 @@ ErrH:
         If llCount = 0 Then Return False
         GetArrayLinesBorder = True
         ' Only X and Y bounds are computed, and the Z outputs are never written. A single line
-        ' returns True with all bounds left as passed in.
-        If llCount <= 1 Then Exit Function
+        ' returns the extents of that line.
+        If llCount < 1 Then Exit Function
         For lli = 1 To llCount
             If lli = 1 Then
                 xMin = x1(lli) : yMin = y1(lli)
@@ -328,7 +332,7 @@ ErrH:
         If UBound(Mat, 2) <> n Then InvertMatrix = False : Exit Function
 
         ReDim M2(n, n)
-        M2 = Mat
+        M2 = CType(Mat.Clone, Double(,))
         ' From here on a runtime error jumps to ErrRoutine, which returns False without a message
         ' instead of going to ErrH.
         On Error GoTo ErrRoutine
@@ -338,6 +342,7 @@ ErrH:
         ' No rows are swapped, so every pivot Mat(i,i) met along the way must be non-zero.
         ' Example: {{2,0},{0,4}} becomes {{0.5,0},{0,0.25}}.
         For i = 1 To n
+            If Mat(i, i) = 0 Then GoTo ErrRoutine
             For j = 1 To n
                 If j <> i Then
                     Mat(i, j) = Mat(i, j) / Mat(i, i)
