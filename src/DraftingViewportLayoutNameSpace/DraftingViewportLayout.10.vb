@@ -330,7 +330,7 @@ LocalError:
             ' Lets the wait cursor appear before the long section work starts.
             Application.DoEvents()
             Dim i As Integer
-            For Each MyEntity In Entities
+            For Each MyEntity In Entities.ToArray()
                 Dim LayerName = GetLayerName(MyEntity)
                 If MyEntity.Selected And LayerName = m_CurrentLayer Then
                     Cursor = Cursors.WaitCursor
