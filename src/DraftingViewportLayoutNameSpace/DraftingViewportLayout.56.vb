@@ -661,7 +661,7 @@ Err_:
                                     P21(0) = New Point3D(Xint(1), Yint(1), 0)
                                     P1 = P21(0)
                                 End If
-                                Dim theArc As Arc = New Arc(mPlane, P1, C1, C2)
+                                Dim theArc As Arc = New Arc(mPlane, GetRealPlanePoint(P1), GetRealPlanePoint(C1), GetRealPlanePoint(C2))
                                 Me.Draw(theArc)
                             End If
                         End If
