@@ -750,11 +750,11 @@ ErrorHandler:
 
                     Dim writer As MODWriter = New MODWriter(odlg.FileName)
                     writer.SaveViewport(viewportLayout1, False)
-                    viewportLayout1.bIsChanged = False
+                    If Not writer.SaveFailed Then viewportLayout1.bIsChanged = False
                     viewportLayout1.PopTransparent()
                     viewportLayout1.AddQuadPlane()
                     viewportLayout1.DrawUCSAxes()
-                    g_CurrentFileName = odlg.FileName
+                    If Not writer.SaveFailed Then g_CurrentFileName = odlg.FileName
                     Me.Text = sAppName & " - " & g_CurrentFileName
 
                 Case Else
