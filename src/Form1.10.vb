@@ -166,6 +166,9 @@ ErrHandler:
                 viewportLayout1.CancelTextBoxes()
             Case Keys.Delete, Keys.Back
                 Exit Sub
+            Case Keys.F8
+                ' Character code 119 is a typed letter here, not the F8 key.
+                Exit Sub
             Case Else
                 DoKeyDown(KeyCodeLong, viewportLayout1.AltKeyPressed, viewportLayout1.ControlKeyPressed)
                 If KeyCodeLong = 0 Then

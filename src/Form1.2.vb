@@ -38,6 +38,9 @@ Partial Public Class Form1
             Case System.Windows.Forms.Keys.Escape
                 viewportLayout1.Escape_Pressed()
                 viewportLayout1.CancelTextBoxes()
+            Case System.Windows.Forms.Keys.F8
+                ' Character code 119 is a typed letter here, not the F8 key.
+                Exit Sub
             Case Else
                 Call DoKeyDown(KeyAscii, viewportLayout1.AltKeyPressed, viewportLayout1.ControlKeyPressed)
                 If KeyAscii = 0 Then
