@@ -469,6 +469,7 @@ procError:
         Dim bPause As Boolean = bPauseUndo
         bPauseUndo = True
         DoFillet(True)
+        Err.Clear()
 
         Dim mCNT As Integer
         Dim e1x As New Point3D
@@ -576,7 +577,7 @@ procError:
 
 
             ' The two source lines are deleted only after the three new lines are in place.
-            DeleteSelectedEntities()
+            If Err.Number = 0 Then DeleteSelectedEntities()
 
             Invalidate()
         End If
