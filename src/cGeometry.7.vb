@@ -275,8 +275,8 @@ ErrorExit:
     End Sub
 
     Private Sub MoveSelection(ByRef MyGeo As Geometry, ByRef MySel() As SelSet, ByRef dX As Double, ByRef dY As Double, ByRef Copy As Boolean)
-        On Error GoTo ErrorExit
         On Error GoTo OtherExit
+        On Error GoTo ErrorExit
         Dim i As Short
         Dim j As Short
         Dim k As Short
