@@ -8,7 +8,7 @@ Public Class DialogTests
         Return oIni.GetKeyValue("Parameters", sKey)
     End Function
 
-    ' J13: the dialog shows the ini's values; OK writes the edited ones back, the grid's
+    ' The dialog shows the ini's values; OK writes the edited ones back, the grid's
     ' non-blank cells joined with "_".
     <Fact>
     Public Sub ParametersOkWritesEditedValues()
@@ -33,7 +33,7 @@ Public Class DialogTests
         Assert.Equal("5_3", Parameter("APPROACHING_STEPS"))
     End Sub
 
-    ' J13: the approach steps are shown one a row; Cancel closes without writing.
+    ' The approach steps are shown one a row; Cancel closes without writing.
     <Fact>
     Public Sub ParametersCancelWritesNothing()
         NewSettingsFolder()
@@ -55,7 +55,7 @@ Public Class DialogTests
         Assert.Equal(sBefore, File.ReadAllText(sIniFilePath))
     End Sub
 
-    ' J2/J6: in demo mode, Activate with a serial of the wrong form clears it and keeps the
+    ' In demo mode, Activate with a serial of the wrong form clears it and keeps the
     ' dialog open and demo mode on; Cancel closes it.
     <Fact>
     Public Sub ActivationRefusesMalformedSerial()

@@ -37,7 +37,7 @@ Public Class FileJobTests
         Return SampleEntities.Select(Function(s) s & " on " & UCase(m_CurrentLayer)).ToArray()
     End Function
 
-    ' J3: File > Open of a DXF (file_open, Case Else, below the dialog).
+    ' File > Open of a DXF (file_open, Case Else, below the dialog).
     <Fact>
     Public Sub OpenDxfReplacesTheDrawingWithItsEntitiesOnTheCurrentLayer()
         Dim frm As Form1 = StartProgram()
@@ -55,7 +55,7 @@ Public Class FileJobTests
         End Try
     End Sub
 
-    ' J17 + J16: Ctrl+S (DoKeyDown) with a current file writes it with MODWriter; dropping the .MOD
+    ' Ctrl+S (DoKeyDown) with a current file writes it with MODWriter; dropping the .MOD
     ' reads it back and makes it the current file.
     <Fact>
     Public Sub SavedModDroppedBackGivesTheSameDrawing()
@@ -85,7 +85,7 @@ Public Class FileJobTests
         End Try
     End Sub
 
-    ' J16: a dropped .XML (the file XmlWriter writes) is read through XmlReader and is not kept as
+    ' A dropped .XML (the file XmlWriter writes) is read through XmlReader and is not kept as
     ' the current file.
     <Fact>
     Public Sub DroppedXmlGivesTheDrawingBack()
@@ -107,7 +107,7 @@ Public Class FileJobTests
         End Try
     End Sub
 
-    ' J17 without a current file: SaveAs writes the DXF (DoExport below the dialog), and opening it
+    ' Save without a current file: SaveAs writes the DXF (DoExport below the dialog), and opening it
     ' again gives the same drawing.
     <Fact>
     Public Sub SaveAsDxfThenOpenKeepsTheDrawing()
@@ -127,7 +127,7 @@ Public Class FileJobTests
         End Try
     End Sub
 
-    ' J16: a dropped file of an extension no reader knows leaves the drawing as it is, also after a
+    ' A dropped file of an extension no reader knows leaves the drawing as it is, also after a
     ' DXF was opened.
     <Fact>
     Public Sub DropOfAnUnknownExtensionChangesNothing()
@@ -145,7 +145,7 @@ Public Class FileJobTests
         End Try
     End Sub
 
-    ' J18: the page of Ctrl+P's preview (printDocument1_PrintPage, PrintMode 1) holds the viewport's
+    ' The page of Ctrl+P's preview (printDocument1_PrintPage, PrintMode 1) holds the viewport's
     ' picture of the drawing.
     <Fact>
     Public Sub PrintPreviewPageShowsTheDrawing()
@@ -161,7 +161,7 @@ Public Class FileJobTests
         End Try
     End Sub
 
-    ' J7: Exit writes the window's place and size to the ini, removes last.tmp, and the next start
+    ' Exit writes the window's place and size to the ini, removes last.tmp, and the next start
     ' opens the window there.
     <Fact>
     Public Sub ExitSavesTheWindowGeometryAndTheNextStartUsesIt()
@@ -192,7 +192,7 @@ Public Class FileJobTests
         End Try
     End Sub
 
-    ' J1 restore: a start that finds last.tmp (no Exit before) reads the drawing and the current file
+    ' A start that finds last.tmp (no Exit before) reads the drawing and the current file
     ' back.
     <Fact>
     Public Sub StartAfterACrashRestoresTheLastDrawing()

@@ -65,7 +65,7 @@ Public Class GCodeTests
         Return sNc
     End Function
 
-    ' J4: Create G-code on a DXF-read pair of closed outlines writes the program over a full turn
+    ' Create G-code on a DXF-read pair of closed outlines writes the program over a full turn
     ' and leaves the tool and approach paths, moved to the A axis, in the drawing.
     <Fact>
     Public Sub CreateGCodeWritesProgramOverFullTurn()
@@ -154,7 +154,7 @@ Public Class GCodeTests
         End Try
     End Sub
 
-    ' J5: Simulate reads the program back over its drawing and plays every move: the part ends
+    ' Simulate reads the program back over its drawing and plays every move: the part ends
     ' centred on the A axis (602, 0) and the tool markers are gone.
     <Fact>
     Public Sub SimulateGCodePlaysProgramToTheEnd()
@@ -176,7 +176,7 @@ Public Class GCodeTests
         End Try
     End Sub
 
-    ' J5 Stop: ButtonStop during the run sets bSimulateStop; the run ends at the next step and
+    ' ButtonStop during the run sets bSimulateStop; the run ends at the next step and
     ' clears the drawing.
     <Fact>
     Public Sub SimulateGCodeStopsOnStopButton()

@@ -1,6 +1,6 @@
 Public Class StartTests
 
-    ' J1: the main window opens with its viewport, menus translated from the dictionary.
+    ' The main window opens with its viewport, menus translated from the dictionary.
     <Fact>
     Public Sub MainWindowOpensWithTranslatedMenus()
         Dim frm As Form1 = StartProgram()

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports devDept.Geometry
 Imports devDept.Eyeshot.Entities
 
-' J8-J11, J14, J15, J19: Edit, View, Select and Information menus, keys, typed values and the mouse in the viewport.
+' Edit, View, Select and Information menus, keys, typed values and the mouse in the viewport.
 Public Class ViewportJobTests
 
     ' Puts entities on the current layer, as the program's drawing commands do, and fits them in the view.
@@ -64,7 +64,7 @@ Public Class ViewportJobTests
         Return frm.viewportLayout1.WorldToScreen(1, 0, 0).X - frm.viewportLayout1.WorldToScreen(0, 0, 0).X
     End Function
 
-    ' J8: Delete takes both entities away, Undo brings them back, Redo takes them away again.
+    ' Delete takes both entities away, Undo brings them back, Redo takes them away again.
     <Fact>
     Public Sub DeleteUndoRedo()
         Dim frm As Form1 = StartProgram()
@@ -82,7 +82,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J8: Delete with nothing selected waits for a pick, and the picked entity goes; the Delete key does the same as the menu.
+    ' Delete with nothing selected waits for a pick, and the picked entity goes; the Delete key does the same as the menu.
     <Fact>
     Public Sub DeleteWithoutSelectionWaitsForPick()
         Dim frm As Form1 = StartProgram()
@@ -99,7 +99,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J8: Cut takes the selection away, Paste brings it back, Copy and Paste doubles it.
+    ' Cut takes the selection away, Paste brings it back, Copy and Paste doubles it.
     <Fact>
     Public Sub CutCopyPaste()
         Dim frm As Form1 = StartProgram()
@@ -120,7 +120,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J10: Select All then Invert Selection leaves nothing selected.
+    ' Select All then Invert Selection leaves nothing selected.
     <Fact>
     Public Sub SelectAllThenInvertSelectsNone()
         Dim frm As Form1 = StartProgram()
@@ -135,7 +135,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J10/J19: By Box Enclosed takes the entity wholly inside the dragged box, not the one crossing it, even when
+    ' By Box Enclosed takes the entity wholly inside the dragged box, not the one crossing it, even when
     ' the box is dragged to the left; SelectionChanged is raised.
     <Fact>
     Public Sub BoxEnclosedTakesOnlyWhollyInside()
@@ -158,7 +158,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J9: Zoom Fit then Zoom In enlarges the view by the code's step (10%); Zoom Out takes it back.
+    ' Zoom Fit then Zoom In enlarges the view by the code's step (10%); Zoom Out takes it back.
     <Fact>
     Public Sub ZoomFitThenZoomIn()
         Dim frm As Form1 = StartProgram()
@@ -175,7 +175,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J9: Zoom Window: the dragged rectangle fills the view.
+    ' Zoom Window: the dragged rectangle fills the view.
     <Fact>
     Public Sub ZoomWindowFillsTheView()
         Dim frm As Form1 = StartProgram()
@@ -192,7 +192,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J11: Length, Area and Diameter of the selection are shown in Label1; Ctrl+C copies the number.
+    ' Length, Area and Diameter of the selection are shown in Label1; Ctrl+C copies the number.
     <Fact>
     Public Sub LengthAreaDiameterOfSelection()
         Dim frm As Form1 = StartProgram()
@@ -222,7 +222,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J11: with nothing selected, Length waits for a pick and Distance for two picked points.
+    ' With nothing selected, Length waits for a pick and Distance for two picked points.
     <Fact>
     Public Sub LengthAndDistanceOfPicks()
         Dim frm As Form1 = StartProgram()
@@ -244,7 +244,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J14/J15: F3 then "10*2" and "5" typed in TextBox1 (Enter after each) move the UCS origin to (20, 5).
+    ' F3 then "10*2" and "5" typed in TextBox1 (Enter after each) move the UCS origin to (20, 5).
     <Fact>
     Public Sub UcsOriginFromTypedValues()
         Dim frm As Form1 = StartProgram()
@@ -259,7 +259,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J15: a malformed entry is refused with the calculator's message and counts for nothing; Esc ends the origin pick.
+    ' A malformed entry is refused with the calculator's message and counts for nothing; Esc ends the origin pick.
     <Fact>
     Public Sub MalformedEntryRefusedAndEscCancels()
         Dim frm As Form1 = StartProgram()
@@ -290,7 +290,7 @@ Public Class ViewportJobTests
         End Try
     End Sub
 
-    ' J19: a click picks the entity under the cursor, a right click clears the selection.
+    ' A click picks the entity under the cursor, a right click clears the selection.
     <Fact>
     Public Sub ClickPicksRightClickClears()
         Dim frm As Form1 = StartProgram()
