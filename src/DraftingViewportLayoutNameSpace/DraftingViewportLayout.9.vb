@@ -550,19 +550,19 @@ PROC_ERR:
             ReDim y(cnt)
             ReDim z(cnt)
 
-            Dim toto As Point3D
+            Dim profilePoint As Point3D
             For i = 1 To cnt
-                toto = New Point3D
+                profilePoint = New Point3D
 
-                toto.X = pPoints2D(i - 1).X
-                toto.Y = pPoints2D(i - 1).Y
-                toto.Z = pPoints2D(i - 1).Z
+                profilePoint.X = pPoints2D(i - 1).X
+                profilePoint.Y = pPoints2D(i - 1).Y
+                profilePoint.Z = pPoints2D(i - 1).Z
 
-                toto = GetWorkingPlanePoint(toto)
+                profilePoint = GetWorkingPlanePoint(profilePoint)
 
-                x(i) = toto.X
-                y(i) = toto.Y
-                z(i) = toto.Z
+                x(i) = profilePoint.X
+                y(i) = profilePoint.Y
+                z(i) = profilePoint.Z
             Next
 
             Dim Extend As Double
@@ -600,29 +600,29 @@ PROC_ERR:
                 vects = New List(Of Point3D)
                 Dim intCnt As Integer
                 For intCnt = 1 To cnt
-                    toto = New Point3D
+                    profilePoint = New Point3D
 
 
-                    toto.X = retX(intCnt)
-                    toto.Y = retY(intCnt)
-                    toto.Z = retz(intCnt)
+                    profilePoint.X = retX(intCnt)
+                    profilePoint.Y = retY(intCnt)
+                    profilePoint.Z = retz(intCnt)
 
-                    toto = GetRealPlanePoint(toto)
+                    profilePoint = GetRealPlanePoint(profilePoint)
 
-                    vects.Add(toto)
+                    vects.Add(profilePoint)
 
                 Next
 
                 ' The first offset vertex is repeated to close the top profile.
-                toto = New Point3D
+                profilePoint = New Point3D
 
-                toto.X = retX(1)
-                toto.Y = retY(1)
-                toto.Z = retz(1)
+                profilePoint.X = retX(1)
+                profilePoint.Y = retY(1)
+                profilePoint.Z = retz(1)
 
-                toto = GetRealPlanePoint(toto)
+                profilePoint = GetRealPlanePoint(profilePoint)
 
-                vects.Add(toto)
+                vects.Add(profilePoint)
                 Section3 = Get3DCompositeCurve(vects)
                 ' Lifts the offset profile to the extrusion depth.
                 Section3.TransformBy(T)
