@@ -130,6 +130,7 @@ Partial Friend Class cGeometry
                     s = s + 1
                 Loop
                 s = 0
+                ' i held the group 11 count; it stays 0 when Splines is still empty and UBound fails.
                 i = 0
                 i = UBound(MyGeo.Splines) + 1
                 ReDim Preserve MyGeo.Splines(i)
