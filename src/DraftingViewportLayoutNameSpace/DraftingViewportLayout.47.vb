@@ -50,6 +50,12 @@ Partial Friend Class DraftingViewportLayout
             RemoveArrowAxis()
             Invalidate()
 
+            ' The drawing is moved so the export point lies at the origin of the written file, and
+            ' moved back once the writers are done.
+            For Each en As Entity In Me.Entities
+                en.TransformBy(t)
+            Next
+
             ' With Resume Next a failing writer continues at the following statement, so the quad
             ' plane and UCS axes removed above are always put back.
             On Error GoTo ErrorTrap
@@ -81,6 +87,12 @@ Partial Friend Class DraftingViewportLayout
                     Dim w As New WriteFile(New WriteFileParams(Me, fileContentType, CType(CByte(exportSelected), serializationType)), ExportFile)
                     StartWork(w)
             End Select
+            WaitBusy(30000)
+            t.Translation(ExportPoint.X, ExportPoint.Y, ExportPoint.Z)
+            For Each en As Entity In Me.Entities
+                en.TransformBy(t)
+            Next
+            Me.Entities.Regen()
             AddQuadPlane()
             DrawUCSAxes()
             Invalidate()
