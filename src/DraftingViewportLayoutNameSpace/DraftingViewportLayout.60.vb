@@ -136,12 +136,12 @@ PROC_ERR:
 							If IsCloserToModelVertex(ElemPoints, ChosenHotPoint) Then
 
 
-								' ic stays 0 before PROC_SPLIT, so each accepted point replaces
-								' the previous one and the result holds at most the last accepted
-								' point.
-								ReDim Points(ic)
+								' ic counts the accepted points, so each one is appended to the
+								' result.
+								ReDim Preserve Points(ic)
 
 								Points(ic) = New SnapPoint(GetRealPlanePoint(Temp), objectSnapType.Intersection)
+								ic += 1
 
 								' Only the first accepted intersection starts a split. GoTo
 								' PROC_SPLIT leaves every loop at once, so later entities are not
@@ -183,9 +183,10 @@ PROC_ERR:
 								If IsCloserToModelVertex(ElemPoints, ChosenHotPoint) Then
 
 
-									ReDim Points(ic)
+									ReDim Preserve Points(ic)
 
 									Points(ic) = New SnapPoint(GetRealPlanePoint(Temp), objectSnapType.Intersection)
+									ic += 1
 
 
 									If CommandSplit = True And SplitTestOnce = False Then
@@ -252,9 +253,10 @@ PROC_ERR:
 								' in order to snap correctly to the end of the last linear path that has been selected we need this control
 								If IsCloserToModelVertex(ElemPoints, ChosenHotPoint) Then
 
-									ReDim Points(ic)
+									ReDim Preserve Points(ic)
 
 									Points(ic) = New SnapPoint(GetRealPlanePoint(Temp), objectSnapType.Intersection)
+									ic += 1
 
 									If CommandSplit = True And SplitTestOnce = False Then
 
@@ -315,9 +317,10 @@ PROC_ERR:
 
 								If IsCloserToModelVertex(ElemPoints, ChosenHotPoint) Then
 
-									ReDim Points(ic)
+									ReDim Preserve Points(ic)
 
 									Points(ic) = New SnapPoint(GetRealPlanePoint(Temp), objectSnapType.Intersection)
+									ic += 1
 
 									If CommandSplit = True And SplitTestOnce = False Then
 
@@ -371,9 +374,10 @@ PROC_ERR:
 								If IsCloserToModelVertex(ElemPoints, ChosenHotPoint) Then
 
 
-									ReDim Points(ic)
+									ReDim Preserve Points(ic)
 
 									Points(ic) = New SnapPoint(GetRealPlanePoint(Temp), objectSnapType.Intersection)
+									ic += 1
 
 									If CommandSplit = True And SplitTestOnce = False Then
 
@@ -428,9 +432,10 @@ PROC_ERR:
 								If IsCloserToModelVertex(ElemPoints, ChosenHotPoint) Then
 
 
-									ReDim Points(ic)
+									ReDim Preserve Points(ic)
 
 									Points(ic) = New SnapPoint(GetRealPlanePoint(Temp), objectSnapType.Intersection)
+									ic += 1
 
 
 									If CommandSplit = True And SplitTestOnce = False Then

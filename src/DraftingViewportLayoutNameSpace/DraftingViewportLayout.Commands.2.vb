@@ -155,10 +155,11 @@ Namespace DraftingViewportLayoutNameSpace
 					Pt4 = GetWorkingPlanePoint(MyLine.EndPoint)
 
 					' An arc is treated as an ellipse with equal radii. The results are read from
-					' index 1 to nX.
+					' index 1 to nX, and only those on the arc itself are kept.
 					nX = oGeometry.LineToEllipseIntersection(Pt3.X, Pt3.Y, Pt4.X, Pt4.Y, Pt5.X, Pt5.Y, tmpArc.Radius, tmpArc.Radius, 0, True, dblX2, dblY2)
 					If nX <> 0 Then
 						For i = 1 To nX
+							If Not oMath.CheckPointOnArc(Pt5.X, Pt5.Y, Pt1.X, Pt1.Y, Pt2.X, Pt2.Y, dblX2(i), dblY2(i)) Then Continue For
 							oPoint = New Point3D(dblX2(i), dblY2(i), 0)
 							allpointsx.Add(New SnapPoint(GetRealPlanePoint(oPoint), objectSnapType.Intersection))
 							allintersections2 = allpointsx.ToArray
@@ -185,7 +186,7 @@ Namespace DraftingViewportLayoutNameSpace
 								End If
 							End If
 						Next i
-						allintersections = allpointsx.ToArray
+						If allpointsx.Count > 0 Then allintersections = allpointsx.ToArray
 						If bLine Then Exit For
 					End If
 				ElseIf TypeOf oEntity Is Ellipse Then

@@ -60,6 +60,14 @@ Public Class ViewportJobTests
         Return New Drawing.Point(CInt(p.X), CInt(frm.viewportLayout1.Height - p.Y))
     End Function
 
+    ' The viewport's FindIntersections of the given form: (elastic line, entity indexes) or
+    ' (arc start, arc end, centre, radius X, radius Y, entity indexes).
+    Private Shared Function FindIntersections(ByVal frm As Form1, ByVal ParamArray args As Object()) As Object
+        Dim v As Object = frm.viewportLayout1
+        Return v.GetType().GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic).First(
+            Function(m) m.Name = "FindIntersections" AndAlso m.GetParameters().Length = args.Length).Invoke(v, args)
+    End Function
+
     Private Shared Function PixelsPerUnit(ByVal frm As Form1) As Double
         Return frm.viewportLayout1.WorldToScreen(1, 0, 0).X - frm.viewportLayout1.WorldToScreen(0, 0, 0).X
     End Function
@@ -286,6 +294,40 @@ Public Class ViewportJobTests
             Assert.False(frm.TextBox1.Visible)
         Finally
             closer.Stop()
+            CloseUnchanged(frm)
+        End Try
+    End Sub
+
+    ' Intersection snaps: a circle elastic keeps every crossing near the cursor, so the one under
+    ' it is there to win; a line elastic offers none where it crosses only the missing part of an
+    ' arc's circle.
+    <Fact>
+    Public Sub IntersectionSnapsKeepEachCrossingOnTheCurves()
+        Dim frm As Form1 = StartProgram()
+        Try
+            AddToDrawing(frm, New Line(30, 0, 0, 30, 60, 0), New Line(0, 40.5, 0, 60, 40.5, 0), New Arc(Plane.XY, New Point3D(0, 0, 0), 50, 0, Math.PI / 2))
+            frm.viewportLayout1.mouseLocation = Screen(frm, 30, 40)
+            Dim found As Point3D() = FindIntersections(frm, Nothing, Nothing, New Point3D(0, 0, 0), 50.0, 50.0, New Integer() {0, 1})
+            Assert.Contains(found, Function(p) Math.Abs(p.X - 30) < 0.001 AndAlso Math.Abs(p.Y - 40) < 0.001)
+
+            frm.viewportLayout1.mouseLocation = Screen(frm, -30, 40)
+            Assert.Null(FindIntersections(frm, New Line(-30, 0, 0, -30, 60, 0), New Integer() {2}))
+        Finally
+            CloseUnchanged(frm)
+        End Try
+    End Sub
+
+    ' Trim of a selected surface that the plane does not cut leaves the surface in the drawing.
+    <Fact>
+    Public Sub TrimOfASurfaceThatFailsKeepsIt()
+        Dim frm As Form1 = StartProgram()
+        Try
+            Dim s As New Surface()
+            AddToDrawing(frm, s, New Line(0, 0, 0, 10, 0, 0))
+            s.Selected = True
+            frm.viewportLayout1.DoTrim(New Point3D(5, 0, 0), Plane.XY, Nothing)
+            Assert.Contains(s, frm.viewportLayout1.Entities)
+        Finally
             CloseUnchanged(frm)
         End Try
     End Sub
