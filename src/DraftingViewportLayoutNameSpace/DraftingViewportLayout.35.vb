@@ -374,19 +374,19 @@ ErrorHandler:
                 Else
                     Dim s As New List(Of Surface)
                     ' The clone, not ent1, is passed to Surface.Trim, and ent1 is removed from
-                    ' Entities below.
+                    ' Entities below when the trim succeeds.
                     Dim surf As Surface = DirectCast(ent1.Clone, Surface)
                     If bTrimAllEntites = False Then
                         s.Add(surf)
                         Dim tolerance As Double = 0.001
                         Dim trimResult As ssiFailureType = Surface.Trim(s, plane, tolerance)
-                        ' Trimmed pieces are added only for this result value. The original
-                        ' surface is removed in either case.
+                        ' Trimmed pieces replace the original surface only for this result
+                        ' value; otherwise the surface stays as it is.
                         If trimResult = CType(2, ssiFailureType) Then
                             Me.Entities.AddRange(s)
+                            Me.bIsChanged = True
+                            Me.Entities.Remove(ent1)
                         End If
-                        Me.bIsChanged = True
-                        Me.Entities.Remove(ent1)
                         Me.Invalidate()
 
                         Me.PushLast()
