@@ -23,8 +23,8 @@ Module modFile
     Private Const FILE_ATTRIBUTE_SYSTEM As Short = &H4
 
     Public Declare Function GetShortPathName Lib "kernel32" Alias "GetShortPathNameA" _
-        (ByVal lpszLongPath As IntPtr, _
-         <MarshalAs(UnmanagedType.AnsiBStr)> ByRef lpszShortPath As String, _
+        (ByVal lpszLongPath As String, _
+         <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpszShortPath As String, _
          ByVal cchBuffer As Integer) As Integer
 
     Public Declare Function GetTempFileName Lib "kernel32" Alias "GetTempFileNameA" _
@@ -103,7 +103,9 @@ Module modFile
         ' without a message.
         On Error GoTo LetsGo
         On Error GoTo Nai
-        If Not IsFile(sFile) Then
+        ' A folder ending in "\NUL" or a wildcard pattern is no file itself, so these go on to
+        ' their own tests below.
+        If Not IsFile(sFile) And InStr(UCase(sFile), "\NUL") <= 1 And InStr(sFile, "*.") = 0 Then
             FnExist = 1
             Exit Function
         End If
@@ -156,7 +158,7 @@ LetsGo:
         Dim t As String
 
         t = Space(1024)
-        X1 = GetShortPathName(StrPtr(sFileName), t, 1024)
+        X1 = GetShortPathName(sFileName, t, 1024)
         ' The API returns the length written into the 1024-character buffer. A result of 0 gives
         ' an empty string.
         FShortPathName = Left(t, X1)
@@ -387,18 +389,20 @@ Nai:
         ' Clears any earlier error so only a failure of the copy or delete below is counted.
         Err.Clear()
         ' Lock test: copy the file aside, then try to delete the original. Error 75 means it is
-        ' held open.
+        ' held open. The original is deleted only once the copy exists.
         FileCopy(FullFilePath, FullFilePath & "~1")
-        Kill(FullFilePath)
+        If Err.Number = 0 Then Kill(FullFilePath)
 
         If Err.Number = 75 Then
             ProgramIsRunning = True
             Kill(FullFilePath & "~1")
 
         Else
-            ' The delete succeeded, so the copy is renamed back to put the file in place again.
-            ' Its name and contents are restored this way.
+            ' Once the delete succeeded, the copy is renamed back to put the file in place again,
+            ' with its name and contents. Where the original still stands, because the copy or
+            ' the delete failed, the copy is removed instead.
             Rename(FullFilePath & "~1", FullFilePath)
+            If IsFile(FullFilePath) Then Kill(FullFilePath & "~1")
 
         End If
     End Function
@@ -876,9 +880,13 @@ Nai:
                     Exit While
                 End If
                 ' For "#12=CARTESIAN_POINT(...)", Mid from the second character gives "12=...",
-                ' and Val stops at the "=" and returns 12. Each line is keyed on its own, so a
-                ' line with no leading number gets key 0.
-                iTPos = Val(Mid(sLine, 2))
+                ' and Val stops at the "=" and returns 12. A blank line gets key 0, and a line
+                ' that does not start with "#" continues the entity before it.
+                If Left(sLine, 1) = "#" Or sLine = "" Then
+                    iTPos = Val(Mid(sLine, 2))
+                Else
+                    sLine = SortArr(iTPos) & vbCrLf & sLine
+                End If
                 ' A repeated entity number keeps only the last line seen with that number. Earlier
                 ' lines with the same key are dropped from the output.
                 SortArr(iTPos) = sLine

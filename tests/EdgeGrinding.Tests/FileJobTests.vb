@@ -122,6 +122,15 @@ Public Class FileJobTests
 
             Assert.True(OpenDxf(frm, sOut))
             Assert.Equal(Sample(), Describe(frm))
+
+            ' File > Export with a picked export point: the point becomes the file's origin and
+            ' the drawing itself stays put.
+            frm.viewportLayout1.ExportFile = sOut
+            frm.viewportLayout1.ExportFilterIndex = 2
+            Assert.True(frm.viewportLayout1.DoExport(New Point3D(100, 50, 0)))
+            Assert.Equal(Sample(), Describe(frm))
+            Assert.True(OpenDxf(frm, sOut))
+            Assert.Contains("Line (-100,-50,0)-(0,-50,0) on " & UCase(m_CurrentLayer), Describe(frm))
         Finally
             CloseUnchanged(frm)
         End Try
@@ -214,6 +223,36 @@ Public Class FileJobTests
     End Sub
 
 #Region "Helpers"
+
+    ' modFile's lock test: when the copy aside cannot be made, the original is not deleted. Here
+    ' a folder takes the copy's name, with a folder of the file's own name inside for Mono, which
+    ' copies into a folder.
+    <Fact>
+    Public Sub LockTestKeepsTheFileWhenItsCopyFails()
+        Dim sFile As String = Path.Combine(NewSettingsFolder(), "part.dxf")
+        File.WriteAllText(sFile, "data")
+        Directory.CreateDirectory(Path.Combine(sFile & "~1", "part.dxf"))
+        ProgramIsRunning(sFile)
+        Assert.Equal("data", File.ReadAllText(sFile))
+    End Sub
+
+    ' FnExist with a wildcard pattern looks for a matching file.
+    <Fact>
+    Public Sub FnExistMatchesAWildcardPattern()
+        Dim sDir As String = NewSettingsFolder()
+        Assert.Equal(0.0F, FnExist(Path.Combine(sDir, "*.ini")))
+        Assert.Equal(1.0F, FnExist(Path.Combine(sDir, "*.dxf")))
+    End Sub
+
+    ' CorrectSTEPFile sorts the data section by entity number and keeps an entity that runs over
+    ' several lines together.
+    <Fact>
+    Public Sub CorrectSTEPFileKeepsContinuationLinesWithTheirEntity()
+        Dim sFile As String = Path.Combine(NewSettingsFolder(), "part.stp")
+        File.WriteAllLines(sFile, {"ISO-10303-21;", "DATA;", "#10=CARTESIAN_POINT('',", "(1.,2.,3.));", "#2=DIRECTION('',(0.,0.,1.));", "ENDSEC;", "END-ISO-10303-21;"})
+        CorrectSTEPFile(sFile)
+        Assert.Equal({"ISO-10303-21;", "DATA;", "#2=DIRECTION('',(0.,0.,1.));", "#10=CARTESIAN_POINT('',", "(1.,2.,3.));", "ENDSEC;", "END-ISO-10303-21;"}, File.ReadAllLines(sFile))
+    End Sub
 
     Private Shared Function WriteSample(ByVal sName As String) As String
         Dim sFile As String = Path.Combine(sAppDataDir, sName)
