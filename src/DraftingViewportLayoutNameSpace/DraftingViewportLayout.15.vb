@@ -496,8 +496,9 @@ TryAgain:
 
                                             Dim msh As Mesh = CType(myEnt, Mesh)
 
-                                            ' A mesh is converted to a solid first; if that yields
-                                            ' Nothing, the next entry is tried.
+                                            ' A mesh is converted to a solid first; if that fails
+                                            ' or yields Nothing, the next entry is tried.
+                                            ObjectManipulateSolid = Nothing
                                             ObjectManipulateSolid = msh.ConvertToSolid
 
                                         ElseIf TypeOf myEnt Is Solid Then

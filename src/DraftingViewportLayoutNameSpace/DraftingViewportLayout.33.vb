@@ -386,7 +386,6 @@ Skip:
 
             If Not bHighlight Then
 
-                AddAndRefresh(tmp, m_CurrentLayer, m_CurrentColor)
                 Call Invalidate()
 
             Else
@@ -419,7 +418,7 @@ Skip:
 
             Dim tmp2 As devDept.Eyeshot.Entities.EllipticalArc
             ' This second arc uses real-plane points, while tmp was built from working-plane
-            ' points. Outside highlight mode both arcs are added.
+            ' points. Outside highlight mode only this arc is added.
             tmp2 = New devDept.Eyeshot.Entities.EllipticalArc(drawingPlane, GetRealPlanePoint(Center), RadiusX, RadiusY, GetRealPlanePoint(pt1), GetRealPlanePoint(pt2), False)
 
             If Not bHighlight Then

@@ -337,11 +337,11 @@ ErrHandler:
                     lowerPt = point1
                 End If
 
-                If Segment2D.Intersection(segFromIntersectionPoints, segs(0), point1) Then
+                If Segment2D.Intersection(segFromIntersectionPoints, segs(3), point1) Then
                     upperPt = point1
                 End If
             Else
-                If Segment2D.Intersection(segFromIntersectionPoints, segs(3), point1) Then
+                If Segment2D.Intersection(segFromIntersectionPoints, segs(0), point1) Then
                     lowerPt = point1
                 End If
 
