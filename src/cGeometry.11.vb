@@ -397,7 +397,7 @@ ErrHandler:
         Dim RotPtY As Double
 
         ' A colour of -1 means the layer colour.
-        If Color = -1 Then Color = MyEllipse.Layer.Color
+        If Color = -1 Then Color = ColorTranslator.FromOle(MyEllipse.Layer.Color).ToArgb()
         MyDist = PtLen(MyEllipse.F1, MyEllipse.F2)
         A = PtLen(MyEllipse.F1, MyEllipse.P1) + PtLen(MyEllipse.F2, MyEllipse.P1)
         C = A / 2
@@ -479,7 +479,7 @@ ErrHandler:
 
         ' A zero width and a colour of -1 fall back to the layer's values.
         If Width = 0 Then Width = MyEllipse.Layer.Width
-        If Color = -1 Then Color = MyEllipse.Layer.Color
+        If Color = -1 Then Color = ColorTranslator.FromOle(MyEllipse.Layer.Color).ToArgb()
         Angle1 = MyEllipse.Angle1
         Angle2 = MyEllipse.Angle2
         If Angle2 < Angle1 Then Angle2 += 360
@@ -533,7 +533,7 @@ ErrHandler:
 
         On Error GoTo ErrHandler
 
-        If Color = -1 Then Color = MyText.Layer.Color
+        If Color = -1 Then Color = ColorTranslator.FromOle(MyText.Layer.Color).ToArgb()
         ' The default font is stored into MyText.Layer, not only used for this call.
         If MyText.Layer.FontName = "" Then MyText.Layer.FontName = "Arial Black"
 

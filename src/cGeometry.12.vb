@@ -8,7 +8,7 @@ Partial Class cGeometry
         On Error GoTo ErrorHandler
 
         ' -1 and 0 are the "not given" defaults; the point's layer then supplies colour and width.
-        If Color = -1 Then Color = MyPoint.Layer.Color
+        If Color = -1 Then Color = ColorTranslator.FromOle(MyPoint.Layer.Color).ToArgb()
         If Width = 0 Then Width = MyPoint.Layer.Width
 
         ' Y is negated because the canvas Y axis points down; CInt rounds halves to the nearest
@@ -195,9 +195,8 @@ ErrorHandler:
 
         Exit Sub
 ErrorHandler:
-        ' An empty Arcs array makes UBound fail; this handler sets i to 0 and resumes at the
-        ' ReDim, so the first fillet goes into Arcs(0).
-        i = 0
+        ' An empty Arcs array makes UBound fail; i is still 0 then and the handler resumes at the
+        ' ReDim, so the first fillet goes into Arcs(0). A later error keeps i on the new arc.
         Resume Next
     End Sub
 

@@ -651,7 +651,7 @@ ErrorHandler:
         Dim i As Short
 
         If Width = 0 Then Width = MyPolyLine.Layer.Width
-        If Color = -1 Then Color = MyPolyLine.Layer.Color
+        If Color = -1 Then Color = ColorTranslator.FromOle(MyPolyLine.Layer.Color).ToArgb()
         PictureBox_PSet(Canvas, System.Drawing.Color.FromArgb(Color), MyPolyLine.Vertex(0).X, -MyPolyLine.Vertex(0).Y)
         For i = 1 To UBound(MyPolyLine.Vertex)
             PictureBox_DrawLine(Canvas, System.Drawing.Color.FromArgb(Color), MyPolyLine.Layer.style, Width, MyPolyLine.Vertex(i - 1).X, -MyPolyLine.Vertex(i - 1).Y, MyPolyLine.Vertex(i).X, -MyPolyLine.Vertex(i).Y)

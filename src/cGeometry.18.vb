@@ -26,7 +26,7 @@ Partial Friend Class cGeometry
         Dim i As Double
         Dim X As Double, Y As Double
         If Width = 0 Then Width = MySPline.Layer.Width
-        If Color = -1 Then Color = MySPline.Layer.Color
+        If Color = -1 Then Color = ColorTranslator.FromOle(MySPline.Layer.Color).ToArgb()
 
         n2 = UBound(MySPline.Vertex, 1)
         ' Needs at least three vertices (upper bound 2). With fewer, nothing is drawn.
@@ -72,7 +72,7 @@ L2:
         Dim i As Short
         '
         If Width = 0 Then Width = MySPline.Layer.Width
-        If Color = -1 Then Color = MySPline.Layer.Color
+        If Color = -1 Then Color = ColorTranslator.FromOle(MySPline.Layer.Color).ToArgb()
 
         Call SplinePoints(MySPline, points)
 

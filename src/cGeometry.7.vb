@@ -167,17 +167,6 @@ Partial Friend Class cGeometry
 
         'Next delete the extra line
         RemoveGeo(MyGeo, "Line", ptNum)
-
-        'Finally loop through looking for Splines that were relimited
-        For i = 0 To UBound(MySel)
-            If MySel(i).Type = "Spline" And MySel(i).Index <> tSel.Index Then
-
-                MySel(i).Type = "PolyLine"
-
-                MySel(i).Index = UBound(MyGeo.PolyLines)
-
-            End If
-        Next i
         Exit Sub
 ' Errors are never passed to the caller: the statement after the failing one runs.
 EarlyExit:
