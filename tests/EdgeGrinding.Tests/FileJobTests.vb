@@ -222,8 +222,6 @@ Public Class FileJobTests
         End Try
     End Sub
 
-#Region "Helpers"
-
     ' modFile's lock test: when the copy aside cannot be made, the original is not deleted. Here
     ' a folder takes the copy's name, with a folder of the file's own name inside for Mono, which
     ' copies into a folder.
@@ -253,6 +251,8 @@ Public Class FileJobTests
         CorrectSTEPFile(sFile)
         Assert.Equal({"ISO-10303-21;", "DATA;", "#2=DIRECTION('',(0.,0.,1.));", "#10=CARTESIAN_POINT('',", "(1.,2.,3.));", "ENDSEC;", "END-ISO-10303-21;"}, File.ReadAllLines(sFile))
     End Sub
+
+#Region "Helpers"
 
     Private Shared Function WriteSample(ByVal sName As String) As String
         Dim sFile As String = Path.Combine(sAppDataDir, sName)
